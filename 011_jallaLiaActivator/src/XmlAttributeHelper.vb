@@ -1,0 +1,33 @@
+Imports System.Xml
+
+Module XmlAttributeHelper
+    Public Function GetAttribute(Node As XmlElement, AttributeName As String) As String
+        Try
+            Dim attrs As XmlAttributeCollection = Node.Attributes
+            For Each xa As XmlAttribute In attrs
+                Dim attrname As String = xa.Name.ToLower()
+                If attrname = AttributeName.ToLower() Then
+                    Return xa.Value
+                End If
+            Next
+            Return String.Empty
+        Catch
+            Throw
+        End Try
+    End Function
+    Public Sub SetAttribute(Node As XmlElement, AttributeName As String, val As String)
+        Try
+            Dim attrs As XmlAttributeCollection = Node.Attributes
+            For Each xa As XmlAttribute In attrs
+                Dim attrname As String = xa.Name.ToLower()
+                If attrname = AttributeName.ToLower() Then
+                    xa.Value = val
+                    Return
+                End If
+            Next
+            Node.SetAttribute(AttributeName, val)
+        Catch
+            Throw
+        End Try
+    End Sub
+End Module
