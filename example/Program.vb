@@ -1,9 +1,12 @@
 Imports System.IO
+Imports ClientService.Contracts
+Imports log4net
 
 ' The example host: one subcommand a job, each prints what the job returned.
 Module Program
 
     Function Main(ByVal args As String()) As Integer
+        log4net.Config.BasicConfigurator.Configure()
         If args.Length = 0 Then
             Console.WriteLine("usage: Example <job> <args>  (see README.md)")
             Return 2
@@ -11,6 +14,8 @@ Module Program
         Try
             Select Case args(0).ToLower
                 Case "config" : RunConfig(args)
+                Case "proxy" : RunProxy(args)
+                Case "settings" : RunSettings(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -33,6 +38,35 @@ Module Program
             Console.WriteLine(args(3) & " = " & CStr(value) & " (" & t.Name & ")")
         Else
             Console.WriteLine(args(3) & " = " & reader.GetValue(args(2), args(3), "(default)"))
+        End If
+    End Sub
+
+    ' The host's factory: what the parts resolve, registered by type.
+    Function NewFactory() As ObjectFactory.Factory
+        Dim factory As New ObjectFactory.Factory
+        factory.Register(Of ILog)(Function(a) LogManager.GetLogger(CType(a(0), Type)))
+        Return factory
+    End Function
+
+    ' proxy <url> [user] [password]
+    Sub RunProxy(ByVal args As String())
+        Dim ps As New ProxySettings With {.ProxyUrl = args(1), .UseProxyCredantials = args.Length > 2}
+        If args.Length > 2 Then ps.UserName = args(2)
+        If args.Length > 3 Then ps.PassWord = args(3)
+        Dim text As String = ps.Serialize()
+        Console.WriteLine("serialized: " & text)
+        Dim back As ProxySettings = ProxySettings.Deserialize(text)
+        Console.WriteLine("host: " & back.HostName & ", port: " & back.Port & ", credentials: " & back.UseProxyCredantials & ", user: " & back.UserName & ", password: " & back.PassWord)
+    End Sub
+
+    ' settings <configfile> [newport]
+    Sub RunSettings(ByVal args As String())
+        Dim settings As New ClientService.Core.Settings(NewFactory(), New ConfigReader.Reader(New FileInfo(args(1))))
+        Console.WriteLine("ServiceName: " & settings.ServiceName)
+        Console.WriteLine("ServicePort: " & settings.ServicePort)
+        If args.Length > 2 Then
+            settings.ServicePort = CInt(args(2))
+            Console.WriteLine("ServicePort after set: " & settings.ServicePort)
         End If
     End Sub
 

@@ -27,7 +27,7 @@ Public Class Settings
 
     End Sub
 
-    Public ReadOnly Property ServiceName As String
+    Public Overrides ReadOnly Property ServiceName As String
 
         Get
             Return _ConfigReader.GetValue(5000L, 1498168084L, String.Empty)
@@ -42,7 +42,7 @@ Public Class Settings
             Try
                 ' A missing or non-numeric value is logged and reported as port 0 instead of
                 ' throwing.
-                Return CInt(_ConfigReader.GetValue(5000L, 5992720506L, 56987212000L))
+                Return CInt(_ConfigReader.GetValue(5000L, 5992720506L, 56987212000L & ""))
             Catch ex As Exception
                 _Log.Error(ex.Message, ex)
                 Return 0
