@@ -3,7 +3,7 @@ Imports ClientService.Contracts
 Imports log4net
 
 ' The example host: one subcommand a job, each prints what the job returned.
-Module Program
+Public Module Program
 
     Function Main(ByVal args As String()) As Integer
         log4net.Config.BasicConfigurator.Configure()
@@ -16,6 +16,8 @@ Module Program
                 Case "config" : RunConfig(args)
                 Case "proxy" : RunProxy(args)
                 Case "settings" : RunSettings(args)
+                Case "commands" : RunCommands(args)
+                Case "worker" : RunWorker(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -47,6 +49,40 @@ Module Program
         factory.Register(Of ILog)(Function(a) LogManager.GetLogger(CType(a(0), Type)))
         Return factory
     End Function
+
+    ' commands <licenceconfig>
+    Sub RunCommands(ByVal args As String())
+        Dim settings As New ClientService.Worker.WcfServices.ConnectionSettings(New ConfigReader.Reader(New FileInfo(args(1))), New Security.SecurityStandIn())
+        For Each entry In settings.CommandList()
+            Console.WriteLine(entry.Key & " = " & entry.Value)
+        Next
+        Console.WriteLine(settings.StringCommandList())
+    End Sub
+
+    ' The host's part for the WCF services worker: registrations, settings, options and the
+    ' lifecycle calls. The host's own client worker reads client.xml beside the licence config.
+    Function StartWorker(ByVal licenceConfig As FileInfo, Optional ByVal runAfterInit As Boolean = True) As ClientService.Worker.WcfServices.Worker
+        Dim factory As ObjectFactory.Factory = NewFactory()
+        factory.Register(Of Security.Contracts.ISecurity)(Function(a) New Security.SecurityStandIn())
+        factory.Register(Of ConfigReader.Contracts.IConfigReader)(Function(a) New ConfigReader.Reader(CType(a(0), FileInfo)))
+        factory.Register(Of ICore)(Function(a) New ClientServiceHost.Core())
+        factory.Register(Of IServiceWorker)(Function(a) New ClientServiceHost.ClientWorker(New FileInfo(Path.Combine(licenceConfig.DirectoryName, "client.xml"))))
+        Dim worker As New ClientService.Worker.WcfServices.Worker
+        Dim log As ILog = LogManager.GetLogger("Host")
+        Console.WriteLine("RunBeforeInit: " & worker.RunBeforeInit(factory, licenceConfig, log, New ClientService.Core.Options(True)))
+        worker.Initialize("WcfServices", 1, factory, licenceConfig, New ClientService.Core.Settings(factory, New ConfigReader.Reader(licenceConfig)))
+        If runAfterInit Then Console.WriteLine("RunAfterInit: " & worker.RunAfterInit())
+        Console.WriteLine("client registered: " & factory.ContainsKey("689209083"))
+        Return worker
+    End Function
+
+    ' worker <licenceconfig> <commandId> <data> [request]
+    Sub RunWorker(ByVal args As String())
+        Dim worker = StartWorker(New FileInfo(args(1)))
+        Dim data As String = args(3)
+        worker.DoWork(New Message(CInt(args(2)), args.Length > 4 AndAlso args(4) = "request"), data)
+        Console.WriteLine("answer: " & data)
+    End Sub
 
     ' proxy <url> [user] [password]
     Sub RunProxy(ByVal args As String())
