@@ -1,6 +1,8 @@
 Imports System.IO
 Imports ClientService.Contracts
 Imports log4net
+Imports jallaLia.Activator
+Imports jallaLia.Contracts
 
 ' The example host: one subcommand a job, each prints what the job returned.
 Public Module Program
@@ -18,6 +20,11 @@ Public Module Program
                 Case "settings" : RunSettings(args)
                 Case "commands" : RunCommands(args)
                 Case "worker" : RunWorker(args)
+                Case "product" : RunProduct(args)
+                Case "installation" : RunInstallation(args)
+                Case "codec" : RunCodec(args)
+                Case "crypt" : RunCrypt(args)
+                Case "activation" : RunActivation(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -35,7 +42,7 @@ Public Module Program
         If args.Length > 4 Then
             Dim t As Type = Type.GetType("System." & args(4), True, True)
             Dim getValue = GetType(ConfigReader.Contracts.IConfigReader).GetMethods.First(Function(m) m.Name = "GetValue" AndAlso m.IsGenericMethod).MakeGenericMethod(t)
-            Dim fallback As Object = If(t.IsValueType, Activator.CreateInstance(t), Nothing)
+            Dim fallback As Object = If(t.IsValueType, System.Activator.CreateInstance(t), Nothing)
             Dim value As Object = getValue.Invoke(reader, New Object() {args(2), args(3), fallback})
             Console.WriteLine(args(3) & " = " & CStr(value) & " (" & t.Name & ")")
         Else
@@ -104,6 +111,93 @@ Public Module Program
             settings.ServicePort = CInt(args(2))
             Console.WriteLine("ServicePort after set: " & settings.ServicePort)
         End If
+    End Sub
+
+    Function LoadXml(ByVal file As String) As Xml.XmlElement
+        Dim doc As New Xml.XmlDocument
+        doc.Load(file)
+        Return doc.DocumentElement
+    End Function
+
+    ' product <product.xml>
+    Sub RunProduct(ByVal args As String())
+        Dim product As New Product(LoadXml(args(1)))
+        Console.WriteLine("product " & product.Ident & " " & product.Name & " " & product.Version & " (main version " & product.MainVersion() & "), icon " & product.IconIndex & ", picture " & product.Picture & ", price " & product.Price & " " & product.Unit & ", " & product.Description)
+        Console.WriteLine("modules value " & product.ModulesValue)
+        For Each m As IModule In product.Modules
+            Console.WriteLine("  module " & m.Name & " index " & m.Index & " value " & m.Value & " types " & m.Types & " price " & m.Price)
+        Next
+        For Each t As IActivationType In product.ActivationTypes
+            Console.WriteLine("  activation type " & t.Name & " = " & t.Value.ToString())
+        Next
+        For Each k As IValidationKey In product.ValidationKeys
+            Console.WriteLine("  validation key " & k.Name & " type " & k.KeyType.ToString() & " for hash " & k.ForHash)
+        Next
+        For Each c As IInstallation In product.Clients
+            Console.WriteLine("  installation " & c.Ident & " of " & c.ProductIdent & ", version " & c.Version.ToString() & ", " & c.Activations.Count & " activation(s)")
+        Next
+        For Each b As IBundle In product.Bundles
+            Console.WriteLine("  bundle " & b.Name & " " & b.Price & " per " & b.Unit & ", value " & b.Value & ", " & b.Description & ", add-ons " & String.Join(",", b.AddOns.Select(Function(a) a.ProductIdent)))
+        Next
+        Console.WriteLine("  update " & product.Update.UpdateIdent & " price " & product.Update.Price & " discount " & product.Update.Discount)
+    End Sub
+
+    ' installation <installation.xml>
+    Sub RunInstallation(ByVal args As String())
+        Dim installation As New Installation(IActivator.EVersion.V9, LoadXml(args(1)))
+        Dim crypt As New ActivationCrypt("Example")
+        Console.WriteLine("installation " & installation.Ident & " of " & installation.ProductIdent & ", product code " & installation.ProductCode)
+        Console.WriteLine("InstallID " & installation.InstallID(crypt) & ", GroupHash " & installation.GroupHash(crypt, IValidationKey.EKeyType.ktHardware) & ", KeysHash " & installation.KeysHash(crypt))
+        For Each a As IActivation In installation.Activations
+            Console.WriteLine("  activation " & a.GUID & " " & a.ActivationType.ToString() & " " & a.InfoType.ToString() & " " & CStr(a.Info) & ", demo " & a.IsDemo & ", modules " & a.ModulesValue)
+        Next
+        installation.AddActivation(installation.Activations(0))
+        Console.WriteLine("after AddActivation: " & installation.Data)
+        installation.RemoveAllActivations()
+        Console.WriteLine("after RemoveAllActivations: " & installation.Data)
+    End Sub
+
+    ' codec v8|v9 <key> <product.xml> [uncoded|hex|utf8]
+    Sub RunCodec(ByVal args As String())
+        Dim codec As ICodec = If(args(1) = "v8", CType(New CodecV8(args(2)), ICodec), New CodecV9(args(2)))
+        Dim product As New Product(LoadXml(args(3)))
+        Dim format As IActivator.ETransferFormat = If(args.Length > 4, [Enum].Parse(GetType(IActivator.ETransferFormat), "tf" & args(4), True), IActivator.ETransferFormat.tfHex)
+        Dim encoded As String = codec.Encode(IActivator.EObjectType.otProduct, product.XmlProduct, format)
+        Console.WriteLine("encoded: " & encoded)
+        Dim objectType As IActivator.EObjectType
+        Dim decoded As Xml.XmlElement = codec.Decode(encoded, format, objectType)
+        Console.WriteLine("decoded " & objectType.ToString() & ": " & decoded.OuterXml)
+        Console.WriteLine("same XML: " & (decoded.OuterXml = product.XmlProduct.OuterXml))
+        Console.WriteLine("ToHexBuffer: " & product.ToHexBuffer(codec))
+    End Sub
+
+    ' crypt hash|hex|unhex|alpha|num|inthash|crc|crccheck|guid|key [value] [base]
+    Sub RunCrypt(ByVal args As String())
+        Dim crypt As New ActivationCrypt("Example")
+        Dim value As String = If(args.Length > 2, args(2), String.Empty)
+        Select Case args(1)
+            Case "hash" : Console.WriteLine(crypt.String2Hex(crypt.GetHash(value)))
+            Case "hex" : Console.WriteLine(crypt.String2Hex(value))
+            Case "unhex" : Console.WriteLine(crypt.Hex2String(value))
+            Case "alpha" : Console.WriteLine(crypt.NumToAlpha(CLng(value), CInt(args(3))))
+            Case "num" : Console.WriteLine(crypt.AlphaToNum(value, CInt(args(3))))
+            Case "inthash" : Console.WriteLine(crypt.GetIntHash(value))
+            Case "crc" : Console.WriteLine(crypt.CRC32(value.ToCharArray()))
+            Case "crccheck" : Console.WriteLine(crypt.CRC32(value.ToCharArray(), True))
+            Case "guid" : Console.WriteLine(crypt.NewGuid())
+            Case "key" : Console.WriteLine("[" & crypt.ActivationKey(value) & "]")
+        End Select
+    End Sub
+
+    ' activation <product.xml> <modulesmask>
+    Sub RunActivation(ByVal args As String())
+        Dim product As New Product(LoadXml(args(1)))
+        Dim activation As IActivation = product.Clients(0).Activations(0)
+        Console.WriteLine("read: " & activation.Serialize())
+        Console.WriteLine("ModulesValue: " & activation.ModulesValue)
+        activation.SetModulesValue(product, CInt(args(2)))
+        Console.WriteLine("after SetModulesValue(" & args(2) & "): ModulesValue " & activation.ModulesValue & ", modules " & String.Join(",", activation.Modules.Select(Function(m) m.Name)))
+        Console.WriteLine("serialized: " & activation.Serialize())
     End Sub
 
 End Module

@@ -49,6 +49,7 @@ Public Interface IActivator
         atDongle = 2
         atOnline = 4
         atHashValue = 8
+        atDemonstration = 16
     End Enum
     ''' <summary>
     ''' Starts at 1, so the default value 0 is not a named member.

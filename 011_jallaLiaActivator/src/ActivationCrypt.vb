@@ -1,7 +1,7 @@
 Imports jallaLia.Contracts
 Imports System.Text
 
-Friend NotInheritable Class ActivationCrypt
+Public NotInheritable Class ActivationCrypt
   Implements ICrypt
 
 #Region " Declarations "
@@ -137,6 +137,14 @@ Friend NotInheritable Class ActivationCrypt
   Public Sub New(ByVal key As String)
     MyBase.New()
     appKey = key
+    For i As Integer = 0 To 255
+      Dim entry As Integer = i
+      For k As Integer = 0 To 7
+        entry = If((entry And 1) = 1, ((entry >> 1) And &H7FFFFFFF) Xor &HEDB88320, (entry >> 1) And &H7FFFFFFF)
+      Next
+      crcTable(i) = entry
+    Next
+    crcInitialized = True
   End Sub
 
 #End Region

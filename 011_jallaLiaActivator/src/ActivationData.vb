@@ -1,4 +1,5 @@
-Imports jallaLia.Contracts.IActivator
+Imports EActivationType = jallaLia.Contracts.IActivator.EActivationType
+Imports EInfoType = jallaLia.Contracts.IActivator.EInfoType
 Imports System.Xml
 Imports System.Text
 Imports jallaLia.Contracts
@@ -6,6 +7,8 @@ Imports jallaLia.Contracts
 Friend NotInheritable Class ActivationData
 
     Implements IActivation
+
+    Friend Const IdentAttribute As String = "guid"
 #Region "Properties"
     Dim m_ParentActivator As jallaLia.Activator.Activator = Nothing
 
@@ -40,16 +43,16 @@ Friend NotInheritable Class ActivationData
         Try
             ''get Deserialization
             m_Modules = New List(Of IModule)
-            jallaLia.Activator.Activator.DeserializeFromXMLFile(Of jallaLia.Activator.[Module], IModule)(XMLFileNode.SelectSingleNode("modules"), m_Modules)
+            jallaLia.Activator.Activator.Convert(Of jallaLia.Activator.[Module], IModule)(XMLFileNode.SelectSingleNode("modules"), m_Modules)
 
-            GUID = jallaLia.Activator.Activator.Attribute(XMLFileNode, "guid").Value
-            m_ActivationType = CType(jallaLia.Activator.Activator.Attribute(XMLFileNode, "activationType").Value, Integer)
-            m_InfoType = CType(jallaLia.Activator.Activator.Attribute(XMLFileNode, "infoType").Value, Integer)
-            m_Info = jallaLia.Activator.Activator.Attribute(XMLFileNode, "info").Value
-            m_IsDemo = CBool(jallaLia.Activator.Activator.Attribute(XMLFileNode, "isDemo").Value)
-            m_Deactivated = CBool(jallaLia.Activator.Activator.Attribute(XMLFileNode, "deactivated").Value)
-            m_PrCode = jallaLia.Activator.Activator.Attribute(XMLFileNode, "prcode").Value
-            m_ActivationCode = jallaLia.Activator.Activator.Attribute(XMLFileNode, "activationCode").Value
+            GUID = jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "guid").Value
+            m_ActivationType = CType(jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "activationType").Value, Integer)
+            m_InfoType = CType(jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "infoType").Value, Integer)
+            m_Info = jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "info").Value
+            m_IsDemo = CBool(jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "isDemo").Value)
+            m_Deactivated = CBool(jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "deactivated").Value)
+            m_PrCode = jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "prcode").Value
+            m_ActivationCode = jallaLia.Activator.Activator.GetAttribute(XMLFileNode, "activationCode").Value
         Catch
             Throw
         End Try
@@ -60,8 +63,8 @@ Friend NotInheritable Class ActivationData
             m_Modules = New List(Of IModule)
             m_ParentActivator = ownerActivator
             m_Params = ActivationParams
-            m_ActivationType = EActivationType.Demonstration
-            m_InfoType = EInfoType.Date
+            m_ActivationType = EActivationType.atDemonstration
+            m_InfoType = EInfoType.itDate
             m_Info = Today.Date
         Catch
             Throw
@@ -81,11 +84,11 @@ Friend NotInheritable Class ActivationData
             Me.InfoType = CInt(Split(List(1), Sep1)(1))
             Dim val As String = Split(List(2), Sep1)(1)
             Select Case Me.InfoType
-                Case EInfoType.Date
+                Case EInfoType.itDate
                     Me.Info = Date.Parse(val)
-                Case EInfoType.Hour
+                Case EInfoType.itTime
                     Me.Info = Date.Parse(val)
-                Case EInfoType.Value
+                Case EInfoType.itCount
                     Me.Info = CInt(val)
             End Select
 
@@ -243,11 +246,11 @@ Friend NotInheritable Class ActivationData
             parametriString += "infoType*@*" & CType(m_InfoType, Integer).ToString & "^^"
             If (Not m_Info Is Nothing) Then
                 Select Case m_InfoType
-                    Case EInfoType.Date
+                    Case EInfoType.itDate
                         parametriString += "info*@*" & Format(CDate(m_Info), "yyyy-MM-dd") & "^^"
-                    Case EInfoType.Hour
+                    Case EInfoType.itTime
                         parametriString += "info*@*" & Format(CDate(m_Info), "yyyy-MM-dd HH:mm:ss") & "^^"
-                    Case EInfoType.Value
+                    Case EInfoType.itCount
                         parametriString += "info*@*" & CInt(m_Info).ToString & "^^"
                 End Select
             End If

@@ -8,7 +8,7 @@ Public Class Bundle
     Public Sub New(ByVal Element As XmlElement)
         mElement = Element
         mAddOns = New List(Of Contracts.IAddOn)
-        Activator.GetNodeList(Of AddOn, Contracts.IAddOn)(mElement.SelectSingleNode("addons"), mAddOns)
+        Activator.Convert(Of AddOn, Contracts.IAddOn)(mElement.SelectSingleNode("addons"), mAddOns)
     End Sub
 
     Public ReadOnly Property Description As String Implements Contracts.IBundle.Description

@@ -95,7 +95,7 @@ Public Class CodecV8
             mResult = String.Empty
             Dim clear As String
             Dim DataLen As Integer 'Length of data in buffer
-            If CryptAcquireContext(hProv, vbNullString, "Microsoft Enhanced Cryptographic Provider v1.0", 1, &HF0000000) = 0 Then
+            If CryptAcquireContext(hProv, String.Empty, "Microsoft Enhanced Cryptographic Provider v1.0", 1, &HF0000000) = 0 Then
                 Throw New ApplicationException(Me.GetType().Name & ".Decrypter8: Unable to acquire a Cryptographic Context!")
             End If
             If CryptCreateHash(hProv, 32771, 0, 0, hHash) = 0 Then
@@ -140,7 +140,7 @@ Public Class CodecV8
         Dim hExchangeKey As Integer
         Try
             mStatus = 0
-            If CryptAcquireContext(hProv, vbNullString, "Microsoft Enhanced Cryptographic Provider v1.0", 1, &HF0000000) = 0 Then
+            If CryptAcquireContext(hProv, String.Empty, "Microsoft Enhanced Cryptographic Provider v1.0", 1, &HF0000000) = 0 Then
                 Throw New ApplicationException(Me.GetType().Name & ".Encrypter8Ex: Unable to acquire a Cryptographic Context!")
             End If
             If CryptCreateHash(hProv, 32771, 0, 0, hHash) = 0 Then
@@ -298,7 +298,7 @@ Public Class CodecV8
         End Try
     End Function
 
-    Public Function EncryptString(ByVal Str As String) As String
+    Public Function EncryptString(ByVal Str As String) As String Implements Contracts.ICodec.EncryptString
         Try
             Source(Str)
             Encrypter100Ex()
@@ -308,7 +308,7 @@ Public Class CodecV8
         End Try
     End Function
 
-    Public Function DecryptString(ByVal Str As String) As String
+    Public Function DecryptString(ByVal Str As String) As String Implements Contracts.ICodec.DecryptString
         Try
             Source(Str)
             Decrypter100()
@@ -322,15 +322,16 @@ Public Class CodecV8
         Try
             Dim ElementNode As XmlElement = Nothing
             Select Case Format
-                Case Contracts.IActivator.ETransferFormat.XML
-                Case Contracts.IActivator.ETransferFormat.Base64
+                Case Contracts.IActivator.ETransferFormat.tfUncoded
+                    Buffer = TextEncoding.DecodeUnicodeBase64(Buffer)
+                Case Contracts.IActivator.ETransferFormat.tfUTF8
                     Buffer = TextEncoding.DecodeUtf8Base64(Buffer)
-                Case Contracts.IActivator.ETransferFormat.HEX
+                Case Contracts.IActivator.ETransferFormat.tfHex
                     Buffer = TextEncoding.HexToString(Buffer)
             End Select
             Buffer = DecryptString(Buffer)
             ObjType = ObjectTypeMapper.ParseObjectType(Buffer.Substring(0, 32))
-            If ObjType <> Contracts.IActivator.EObjectType.NONE Then
+            If ObjType <> Contracts.IActivator.EObjectType.otUnknown Then
                 ElementNode = StringToXmlElement(Buffer.Substring(32))
             Else
                 Throw New Exception("Unknown object type detected: ")
@@ -349,11 +350,11 @@ Public Class CodecV8
             Dim len_b64 As Integer = CStr(strlen).Length + stringelement.Length
             b64 = EncryptString(ObjectTypeMapper.GetObjectTypeName(ObjectType) & len_b64.ToString & "|" & strlen.ToString & "/" & b64)
             Select Case Format
-                Case Contracts.IActivator.ETransferFormat.XML
+                Case Contracts.IActivator.ETransferFormat.tfUncoded
                     Return TextEncoding.EncodeUnicodeBase64(b64)
-                Case Contracts.IActivator.ETransferFormat.Base64
+                Case Contracts.IActivator.ETransferFormat.tfUTF8
                     Return TextEncoding.EncodeUtf8Base64(b64)
-                Case Contracts.IActivator.ETransferFormat.HEX
+                Case Contracts.IActivator.ETransferFormat.tfHex
                     Return TextEncoding.StringToHex(b64)
                 Case Else
                     Return String.Empty

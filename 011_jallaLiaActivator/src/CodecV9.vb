@@ -95,15 +95,16 @@ Public Class CodecV9
         Try
             Dim LocalElement As XmlElement
             Select Case Format
-                Case Contracts.IActivator.ETransferFormat.XML
-                Case Contracts.IActivator.ETransferFormat.Base64
+                Case Contracts.IActivator.ETransferFormat.tfUncoded
+                    Buffer = TextEncoding.DecodeUnicodeBase64(Buffer)
+                Case Contracts.IActivator.ETransferFormat.tfUTF8
                     Buffer = TextEncoding.DecodeUtf8Base64(Buffer)
-                Case Contracts.IActivator.ETransferFormat.HEX
+                Case Contracts.IActivator.ETransferFormat.tfHex
                     Buffer = TextEncoding.HexToString(Buffer)
             End Select
             Buffer = DecryptString(Buffer)
             ObjType = ObjectTypeMapper.ParseObjectType(Buffer.Substring(0, 32))
-            If ObjType <> Contracts.IActivator.EObjectType.NONE Then
+            If ObjType <> Contracts.IActivator.EObjectType.otUnknown Then
                 LocalElement = UnMarshal(Buffer.Substring(32))
             Else
                 Return Nothing
@@ -118,11 +119,11 @@ Public Class CodecV9
         Try
             Dim b64 As String = EncryptString(ObjectTypeMapper.GetObjectTypeName(ObjectType) & ObjectNode.OuterXml)
             Select Case Format
-                Case Contracts.IActivator.ETransferFormat.XML
+                Case Contracts.IActivator.ETransferFormat.tfUncoded
                     Return TextEncoding.EncodeUnicodeBase64(b64)
-                Case Contracts.IActivator.ETransferFormat.Base64
+                Case Contracts.IActivator.ETransferFormat.tfUTF8
                     Return TextEncoding.EncodeUtf8Base64(b64)
-                Case Contracts.IActivator.ETransferFormat.HEX
+                Case Contracts.IActivator.ETransferFormat.tfHex
                     Return TextEncoding.StringToHex(b64)
                 Case Else
                     Return String.Empty
@@ -132,7 +133,7 @@ Public Class CodecV9
         End Try
     End Function
 
-    Public Function DecryptString(ByVal Str As String) As String
+    Public Function DecryptString(ByVal Str As String) As String Implements Contracts.ICodec.DecryptString
         Try
             Dim bytesOut() As Byte = Decrypt(Convert.FromBase64String(Str))
             Dim endPos As Integer = 0
@@ -147,7 +148,7 @@ Public Class CodecV9
         End Try
     End Function
 
-    Public Function EncryptString(ByVal Str As String) As String
+    Public Function EncryptString(ByVal Str As String) As String Implements Contracts.ICodec.EncryptString
         Try
             If String.IsNullOrEmpty(Me.pvtECryptKey) Then
                 Return String.Empty

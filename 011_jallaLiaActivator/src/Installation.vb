@@ -24,6 +24,7 @@ Public Class Installation
     Public Sub New(ByVal Version As IActivator.EVersion, ByVal Element As System.Xml.XmlElement)
         Try
             _Installation = Element
+            _Version = Version
 
             ' The lists are created empty first because Convert receives them as the targets to
             ' fill from the keys and activations nodes.
@@ -162,13 +163,12 @@ Public Class Installation
             XmlActivation.SetAttribute(ActivationData.IdentAttribute, Activation.GUID)
             XmlActivation.SetAttribute(AttributeNameActivationCode, Activation.ActivationCode)
             XmlActivation.SetAttribute(AttributeNameProductCode, Activation.ProductCode)
-            ' Enums are stored as their integer values, and flags as IActivator.ValueTrue or
-            ' IActivator.ValueFalse.
+            ' Enums are stored as their integer values, and flags as ValueTrue or ValueFalse.
             XmlActivation.SetAttribute(ActivationTypeAttributeName, CInt(Activation.ActivationType).ToString)
             XmlActivation.SetAttribute(InfoType, CInt(Activation.InfoType).ToString)
             XmlActivation.SetAttribute(InfoAttributeName, Activation.Info.ToString)
-            XmlActivation.SetAttribute(DemoAttributeName, IIf(Activation.IsDemo, IActivator.ValueTrue, IActivator.ValueFalse))
-            XmlActivation.SetAttribute(DeactivatedAttributeName, IIf(Activation.Deactivated, IActivator.ValueTrue, IActivator.ValueFalse))
+            XmlActivation.SetAttribute(DemoAttributeName, IIf(Activation.IsDemo, ValueTrue, ValueFalse))
+            XmlActivation.SetAttribute(DeactivatedAttributeName, IIf(Activation.Deactivated, ValueTrue, ValueFalse))
 
 
             Dim XmlModules As XmlElement _
@@ -217,7 +217,7 @@ Public Class Installation
         End Try
     End Sub
 
-    Public ReadOnly Property Data As String Implements IClientProduct.Data
+    Public ReadOnly Property Data As String Implements IInstallation.Data
         Get
             ' AddActivation and RemoveAllActivations edit this same element, so the returned XML
             ' includes their changes.

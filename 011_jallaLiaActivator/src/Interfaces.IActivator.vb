@@ -1,58 +1,33 @@
 Imports jallaLia.Contracts
 
+''' <summary>
+''' The codecs start each buffer with a 32-character header, a fixed GUID for each object type.
+''' </summary>
 Friend Module ObjectTypeMapper
 
-  Public Function ParseObjectType(ByVal typeName As String) As IActivator.EObjectType
+  ' One header for each IActivator.EObjectType, in the enum's order.
+  Private ReadOnly ObjectTypeHeaders As String() = {
+    "EE25875968EA40DCBB17438FBBE3CC64",
+    "CA78CCF680C14A18969DB3F4757C6CAB",
+    "9675A87C29344698AF084007B5C52695",
+    "A3D9A211F4384E678DD25AAB77F5D0C5",
+    "5F004980551A4F3FBA6A8747010BB10F",
+    "976F12785B9947CCA6BE16D19FF76DDD",
+    "75C4A823FD5D4D0DB4F269339131D14E",
+    "36F87CD89279408FA344F83D1A4BB80B",
+    "07953EC6AE1F45B9AE16FECBBE4901F5",
+    "8169FACA50254111937E5EEB924164E3",
+    "8DB281A5E7EF428680F01214E19CA715"
+  }
 
-    Select Case typeName
-      Case IActivator.EObjectType.Client.ToString
-        Return IActivator.EObjectType.Client
-      Case IActivator.EObjectType.Both.ToString
-        Return IActivator.EObjectType.Both
-      Case IActivator.EObjectType.[Single].ToString
-        Return IActivator.EObjectType.[Single]
-      Case IActivator.EObjectType.Database.ToString
-        Return IActivator.EObjectType.Database
-      Case IActivator.EObjectType.Multi.ToString
-        Return IActivator.EObjectType.Multi
-      Case IActivator.EObjectType.Site.ToString
-        Return IActivator.EObjectType.Site
-      Case IActivator.EObjectType.Quicktime.ToString
-        Return IActivator.EObjectType.Quicktime
-      Case IActivator.EObjectType.Cluster.ToString
-        Return IActivator.EObjectType.Cluster
-      Case Else
-        Return IActivator.EObjectType.Unknown
-    End Select
+  Public Function ParseObjectType(ByVal typeName As String) As IActivator.EObjectType
+    Dim index As Integer = Array.IndexOf(ObjectTypeHeaders, typeName)
+    If index < 0 Then Return IActivator.EObjectType.otUnknown
+    Return CType(index, IActivator.EObjectType)
   End Function
 
-
   Public Function GetObjectTypeName(ByVal sz As IActivator.EObjectType) As String
-
-    Select Case sz
-      Case IActivator.EObjectType.Client
-        Return IActivator.EObjectType.Client.ToString
-      Case IActivator.EObjectType.Both
-        Return IActivator.EObjectType.Both.ToString
-      Case IActivator.EObjectType.[Single]
-        Return IActivator.EObjectType.[Single].ToString
-      Case IActivator.EObjectType.BothLegacy
-        Return IActivator.EObjectType.Both.ToString
-      Case IActivator.EObjectType.Database
-        Return IActivator.EObjectType.Database.ToString
-      Case IActivator.EObjectType.Multi
-        Return IActivator.EObjectType.Multi.ToString
-      Case IActivator.EObjectType.Site
-        Return IActivator.EObjectType.Site.ToString
-      Case IActivator.EObjectType.Quicktime
-        Return IActivator.EObjectType.Quicktime.ToString
-      Case IActivator.EObjectType.QuicktimeLegacy
-        Return IActivator.EObjectType.Quicktime.ToString
-      Case IActivator.EObjectType.Cluster
-        Return IActivator.EObjectType.Cluster.ToString
-      Case Else
-        Return IActivator.EObjectType.Unknown.ToString
-    End Select
+    Return ObjectTypeHeaders(sz)
   End Function
 
 End Module

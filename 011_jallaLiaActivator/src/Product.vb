@@ -45,7 +45,7 @@ Public Class Product
 
             Activator.Convert(Of ValidationKey, IValidationKey)(_ProductData.SelectSingleNode(ValidationKeyNodeName), _ValidationKeys)
 
-            Activator.Convert(Of Installation, IInstallation)(_ProductData.SelectSingleNode(InstallationNodeName), _ClientProducts)
+            Activator.Convert(Of Installation, IInstallation)(_ProductData.SelectSingleNode(InstallationNodeName), _ClientProducts, CType(MainVersion(), IActivator.EVersion))
 
             ' Bundles and update data are read only for main version 9 and above. Otherwise
             ' Bundles stays empty and Update has no element, so its values are 0 or empty. After
@@ -69,7 +69,7 @@ Public Class Product
     ''' <summary>
     ''' returns the main product version
     ''' </summary>
-    Public Function MainVersion() As Integer
+    Public Function MainVersion() As Integer Implements Contracts.IProduct.MainVersion
         Try
             ' This takes the text before the first dot and converts it implicitly: 9.2.1 gives 9,
             ' and 10 gives 10. A non-numeric leading part throws InvalidCastException. Every call
@@ -91,7 +91,7 @@ Public Class Product
     Public ReadOnly Property Ident() As String Implements Contracts.IProduct.Ident
         Get
             Try
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameIdent).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNameIdent).Value
             Catch
                 Throw
             End Try
@@ -102,7 +102,7 @@ Public Class Product
     Public ReadOnly Property PrivateKey() As String Implements Contracts.IProduct.PrivateKey
         Get
             Try
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNamePrivateKey).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNamePrivateKey).Value
             Catch
                 Throw
             End Try
@@ -112,7 +112,7 @@ Public Class Product
     Public ReadOnly Property Name() As String Implements Contracts.IProduct.Name
         Get
             Try
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameName).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNameName).Value
             Catch
                 Throw
             End Try
@@ -122,7 +122,7 @@ Public Class Product
     Public ReadOnly Property Version() As String Implements Contracts.IProduct.Version
         Get
             Try
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameVersion).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNameVersion).Value
             Catch
                 Throw
             End Try
@@ -168,7 +168,7 @@ Public Class Product
             Dim Index As Integer = -1
 
             If MainVersion() > 8 Then
-                Integer.TryParse(Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameIcon).Value, Index)
+                Integer.TryParse(Activator.GetAttribute(_ProductData, AttributeNameIcon).Value, Index)
             End If
 
             Return Index
@@ -180,7 +180,7 @@ Public Class Product
             ' For main version 8 and below, Picture, Unit and Description return String.Empty
             ' without reading the attribute.
             If MainVersion() > 8 Then
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNamePicture).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNamePicture).Value
             Else
                 Return String.Empty
             End If
@@ -193,7 +193,7 @@ Public Class Product
 
             If MainVersion() > 8 Then
                 ' The price is parsed with the current culture; an unparsable value gives 0.
-                Double.TryParse(Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNamePrice).Value, Amount)
+                Double.TryParse(Activator.GetAttribute(_ProductData, AttributeNamePrice).Value, Amount)
             End If
 
             Return Amount
@@ -203,7 +203,7 @@ Public Class Product
     Public ReadOnly Property Unit() As String Implements Contracts.IProduct.Unit
         Get
             If MainVersion() > 8 Then
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameUnit).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNameUnit).Value
             Else
                 Return String.Empty
             End If
@@ -213,7 +213,7 @@ Public Class Product
     Public ReadOnly Property Description() As String Implements Contracts.IProduct.Description
         Get
             If MainVersion() > 8 Then
-                Return Activator.GetAttribute(_ProductData, Contracts.IProduct.AttributeNameDescription).Value
+                Return Activator.GetAttribute(_ProductData, AttributeNameDescription).Value
             Else
                 Return String.Empty
             End If
@@ -247,7 +247,7 @@ Public Class Product
     ''' </summary>
     Public Function ToHexBuffer(ByVal Codec As Contracts.ICodec) As String Implements Contracts.IProduct.ToHexBuffer
         Try
-            Return CType(Codec.Encode(IActivator.EObjectType.ttProduct, _ProductData, IActivator.ETransferFormat.ttBufferHex), String)
+            Return CType(Codec.Encode(IActivator.EObjectType.otProduct, _ProductData, IActivator.ETransferFormat.tfHex), String)
         Catch
             Throw
         End Try
@@ -270,7 +270,7 @@ Public Class Product
         End Get
     End Property
 
-    Public ReadOnly Property data() As String Implements Contracts.IClientProduct.data
+    Public ReadOnly Property data() As String Implements Contracts.IProduct.data
         Get
             Return _ProductData.OuterXml
         End Get
