@@ -25,6 +25,7 @@ Public Module Program
                 Case "codec" : RunCodec(args)
                 Case "crypt" : RunCrypt(args)
                 Case "activation" : RunActivation(args)
+                Case "activate" : RunActivate(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -198,6 +199,41 @@ Public Module Program
         activation.SetModulesValue(product, CInt(args(2)))
         Console.WriteLine("after SetModulesValue(" & args(2) & "): ModulesValue " & activation.ModulesValue & ", modules " & String.Join(",", activation.Modules.Select(Function(m) m.Name)))
         Console.WriteLine("serialized: " & activation.Serialize())
+    End Sub
+
+    ' The activator host's part: the product, the installation, the library's crypt and the four
+    ' delegates. The host's code generator is not in this repository, so the handler returns the
+    ' values it is handed, joined as text.
+    Function NewProvider(ByVal kind As String, ByVal product As IProduct, ByVal installation As IInstallation, ByVal params As String) As IActivationProvider
+        Dim crypt As New ActivationCrypt("Example")
+        Dim productId As IActivationProvider.ProductId = Function(c, p) p.ProductID(c)
+        Dim clientId As IActivationProvider.ClientId = Function(c, i) i.InstallID(c)
+        Dim handler As IActivator.ActivationHandler = Function(p, i, c, type, infoType, info, modules, isDemo, deactivated, productCode) String.Join("|", p.Ident, i.Ident, c.GetType().Name, type, infoType, info, modules, isDemo, deactivated, productCode)
+        Dim checkModules As IActivator.CheckModules = Function(mask, modules) (modules And mask) = mask
+        If kind = "dongle" Then Return New jallaLia.DongleActivator.Activator(crypt, product, installation, productId, clientId, handler, checkModules, params)
+        Return New jallaLia.ClientActivator.Activator(crypt, product, installation, productId, clientId, handler, checkModules, params)
+    End Function
+
+    Sub Show(ByVal label As String, ByVal value As Func(Of String))
+        Try
+            Console.WriteLine(label & ": " & value())
+        Catch ex As Exception
+            Console.WriteLine(label & ": " & ex.GetType().Name & ": " & ex.Message)
+        End Try
+    End Sub
+
+    ' activate client|dongle <product.xml> <installation.xml> [params] [modulesmask]
+    Sub RunActivate(ByVal args As String())
+        Dim product As New Product(LoadXml(args(2)))
+        Dim installation As New Installation(CType(product.MainVersion(), IActivator.EVersion), LoadXml(args(3)))
+        Dim provider As IActivationProvider = NewProvider(args(1), product, installation, If(args.Length > 4, args(4), String.Empty))
+        Dim mask As Integer = If(args.Length > 5, CInt(args(5)), 1)
+        Show("ActivationType", Function() provider.ActivationType.ToString())
+        Show("ProductCode", Function() provider.ProductCode)
+        Show("ActivationHash", Function() provider.ActivationHash)
+        Show("ActivationCode", Function() provider.ActivationCode(IActivator.EInfoType.itDate, New Date(2027, 12, 31), 5, False, False))
+        Show("CheckEval(" & mask & ")", Function() provider.CheckEval(installation.Activations(0), mask))
+        Show("Version", Function() provider.Version)
     End Sub
 
 End Module

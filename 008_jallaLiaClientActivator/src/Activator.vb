@@ -81,7 +81,7 @@ Public Class Activator
 
         Dim uGroupBinaryHash As String
 
-        uGroupBinaryHash = zInstallation.GroupHash(zCrypt, jallaLia.Contracts.IValidationKey.EKeyType.None)
+        uGroupBinaryHash = zInstallation.GroupHash(zCrypt, jallaLia.Contracts.IValidationKey.EKeyType.ktNone)
         zLog.Debug("Installation.GroupHash = " + uGroupBinaryHash)
 
         Return (uGroupBinaryHash)
@@ -103,7 +103,7 @@ Public Class Activator
 
 #Region "IActivator"
 
-    Public ReadOnly Property ProductCode As String Implements jallaLia.Contracts.IActivator.ProductCode
+    Public ReadOnly Property ProductCode As String Implements jallaLia.Contracts.IActivationProvider.ProductCode
         Get
             Dim uProductCode As String
 
@@ -131,7 +131,7 @@ Public Class Activator
                                    ByVal Modules As Integer,
                                    ByVal IsDemo As Boolean,
                                    ByVal Deactivated As Boolean
-                                  ) As String Implements jallaLia.Contracts.IActivator.ActivationCode
+                                  ) As String Implements jallaLia.Contracts.IActivationProvider.ActivationCode
         Try
             zInfoTyp = InfoType
 
@@ -159,16 +159,16 @@ Public Class Activator
         End Get
     End Property
 
-    Public ReadOnly Property ActivationType As jallaLia.Contracts.IActivator.EActivationType Implements jallaLia.Contracts.IActivator.ActivationType
+    Public ReadOnly Property ActivationType As jallaLia.Contracts.IActivator.EActivationType Implements jallaLia.Contracts.IActivationProvider.ActivationType
         Get
-            Return (Contracts.IActivator.EActivationType.Offline)
+            Return (Contracts.IActivator.EActivationType.atHardware)
 
         End Get
     End Property
 
     Public Function CheckEval(ByVal Activation As jallaLia.Contracts.IActivation,
                               Optional ByVal ModulMask As Integer = 0
-                             ) As String Implements jallaLia.Contracts.IActivator.CheckEval
+                             ) As String Implements jallaLia.Contracts.IActivationProvider.CheckEval
 
         Try
             If (zCheckModules(ModulMask, Activation.ModulesValue)) Then
@@ -184,7 +184,7 @@ Public Class Activator
 
     End Function
 
-    Public ReadOnly Property Version As String Implements jallaLia.Contracts.IActivator.Version
+    Public ReadOnly Property Version As String Implements jallaLia.Contracts.IActivationProvider.Version
         Get
             Dim uAssemblyInfo As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly())
             Dim uVersion As String

@@ -74,17 +74,17 @@ Public Class Activator
 #Region " Eval, Code "
     Public ReadOnly Property ActivationHash As String Implements IActivationProvider.ActivationHash
         Get
-            Return Hex(Crypt.GetIntHash(Crypt.GetHash(ProductID(Crypt, Product) & TryDays())))
+            Return Hex(Crypt.GetIntHash(Crypt.GetHash(_ProductID(Crypt, Product) & TryDays())))
         End Get
     End Property
 
-    Public ReadOnly Property ActivationType As IActivator.EActivationType Implements IActivator.ActivationType
+    Public ReadOnly Property ActivationType As IActivator.EActivationType Implements IActivationProvider.ActivationType
         Get
-            Return IActivator.EActivationType.Dongle
+            Return IActivator.EActivationType.atDongle
         End Get
     End Property
 
-    Public Function CheckEval(ByVal Activation As IActivation, Optional ByVal ModulMask As Integer = 0) As String Implements IActivator.CheckEval
+    Public Function CheckEval(ByVal Activation As IActivation, Optional ByVal ModulMask As Integer = 0) As String Implements IActivationProvider.CheckEval
         Try
             If ModulesCheck(ModulMask, Activation.ModulesValue) Then
                 Return Crypt.EncryptString(-1)
@@ -101,7 +101,7 @@ Public Class Activator
         Return S
     End Function
     Private Function GroupValue() As String
-        Return Installation.GroupHash(Crypt, IValidationKey.EKeyType.Dongle)
+        Return Installation.GroupHash(Crypt, IValidationKey.EKeyType.ktDongle)
     End Function
 
     Private Function TryDays() As String
@@ -110,13 +110,13 @@ Public Class Activator
         Return Ch
     End Function
 
-    Public ReadOnly Property ProductCode As String Implements IActivator.ProductCode
+    Public ReadOnly Property ProductCode As String Implements IActivationProvider.ProductCode
         Get
-            Return ProductID(Crypt, Product) & ClientID(Crypt, Installation) & GroupValue() & TryDays()
+            Return _ProductID(Crypt, Product) & _ClientID(Crypt, Installation) & GroupValue() & TryDays()
         End Get
     End Property
 
-    Public ReadOnly Property Version As String Implements IActivator.Version
+    Public ReadOnly Property Version As String Implements IActivationProvider.Version
         Get
             With New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly)
                 Return .DirectoryPath & "\" & .AssemblyName & "." & .Version.Major.ToString("00") & "." &
@@ -128,7 +128,7 @@ Public Class Activator
 
 #Region " Generate "
     Public Function ActivationCode(ByVal InfoType As jallaLia.Contracts.IActivator.EInfoType, ByVal Info As Object, ByVal Modules% _
-                                   , ByVal IsDemo As Boolean, ByVal Deactivated As Boolean) As String Implements jallaLia.Contracts.IActivator.ActivationCode
+                                   , ByVal IsDemo As Boolean, ByVal Deactivated As Boolean) As String Implements jallaLia.Contracts.IActivationProvider.ActivationCode
         Return ActivationHandler(Product, Installation, Crypt, ActivationType, InfoType, Info, Modules, IsDemo, Deactivated, ProductCode)
     End Function
 #End Region

@@ -18,6 +18,8 @@ Public Interface IValidationKey
         ktUserDef7
         ktUserDef8
         ktUserDef9
+        ktNone
+        ktDongle
     End Enum
     ReadOnly Property ForHash As Boolean
     ReadOnly Property KeyType As EKeyType

@@ -1,0 +1,9 @@
+''' <summary>
+''' The activator's texts are hidden behind numbers; the lookup is not in this repository, so each
+''' number stands for itself, as VB does with a bare numeric literal.
+''' </summary>
+Friend Module ResourceDecoder
+    Public Function GetString(ByVal id As Integer) As String
+        Return id.ToString()
+    End Function
+End Module
