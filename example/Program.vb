@@ -26,6 +26,7 @@ Public Module Program
                 Case "crypt" : RunCrypt(args)
                 Case "activation" : RunActivation(args)
                 Case "activate" : RunActivate(args)
+                Case "wmi", "wmi-namespaces", "wmi-classes" : RunWmi(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -234,6 +235,22 @@ Public Module Program
         Show("ActivationCode", Function() provider.ActivationCode(IActivator.EInfoType.itDate, New Date(2027, 12, 31), 5, False, False))
         Show("CheckEval(" & mask & ")", Function() provider.CheckEval(installation.Activations(0), mask))
         Show("Version", Function() provider.Version)
+    End Sub
+
+    ' wmi <repository.xml> <class> <properties> [host] | wmi-namespaces <repository.xml> |
+    ' wmi-classes <repository.xml> <namespace>
+    Sub RunWmi(ByVal args As String())
+        Environment.SetEnvironmentVariable("WMI_REPOSITORY", args(1))
+        Select Case args(0)
+            Case "wmi-namespaces"
+                Console.WriteLine(String.Join(Environment.NewLine, New ClientService.Worker.KeyScanner.WMIScanner().GetNamespaces()))
+            Case "wmi-classes"
+                Console.WriteLine(String.Join(Environment.NewLine, ClientService.Worker.KeyScanner.WMIScanner.GetClasses(args(2))))
+            Case Else
+                Dim scanner = If(args.Length > 4, New ClientService.Worker.KeyScanner.WMIScanner(args(4), String.Empty, String.Empty), New ClientService.Worker.KeyScanner.WMIScanner())
+                AddHandler scanner.OnProperty, Sub(doc, className, name, value) Console.WriteLine(className & "." & name & " = " & CStr(value))
+                scanner.Scan(New Xml.XmlDocument, args(2), args(3))
+        End Select
     End Sub
 
 End Module

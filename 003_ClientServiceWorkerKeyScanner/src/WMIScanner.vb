@@ -70,8 +70,8 @@ Public Class WMIScanner
     End Function
 
     ''' <summary>
-    ''' Only items containing "=" contribute. "Caption=Foo,Version" builds "Caption='Foo" and
-    ''' returns {"Caption", "'Foo"}. With no "=" it returns a single empty element, which Scan
+    ''' Only items containing "=" contribute. "Caption=Foo,Version" builds "Caption=Foo" and
+    ''' returns {"Caption", "Foo"}. With no "=" it returns a single empty element, which Scan
     ''' reads as no filter.
     ''' </summary>
     Private Function SelectQuery(ByVal PropertyList As String) As String()
@@ -84,7 +84,7 @@ Public Class WMIScanner
         For Each rItem As String In rItms
             rKeys = rItem.Split("=")
             If rKeys.Length > 1 Then
-                rStr += IIf(String.IsNullOrEmpty(rStr), rKeys(0), "," + rKeys(0)) + "='" + rKeys(1)
+                rStr += IIf(String.IsNullOrEmpty(rStr), rKeys(0), "," + rKeys(0)) + "=" + rKeys(1)
             End If
         Next
 
