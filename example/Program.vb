@@ -27,6 +27,7 @@ Public Module Program
                 Case "activation" : RunActivation(args)
                 Case "activate" : RunActivate(args)
                 Case "wmi", "wmi-namespaces", "wmi-classes" : RunWmi(args)
+                Case "store" : RunStore(args)
                 Case Else
                     Console.WriteLine("unknown job: " & args(0))
                     Return 2
@@ -251,6 +252,32 @@ Public Module Program
                 AddHandler scanner.OnProperty, Sub(doc, className, name, value) Console.WriteLine(className & "." & name & " = " & CStr(value))
                 scanner.Scan(New Xml.XmlDocument, args(2), args(3))
         End Select
+    End Sub
+
+    ' store <key=value>...: each entry is stored under its dotted key, as ident and as partition.
+    Sub RunStore(ByVal args As String())
+        Dim store As New MemoryStore
+        For Each entry As String In args.Skip(1)
+            Dim key As String = entry.Split("="c)(0)
+            store.Store(entry.Substring(key.Length + 1), key, key)
+        Next
+        Dim tree As EntityStore.Contracts.EsNode = store.LoadAll()
+        PrintNode(tree, String.Empty)
+        ' ToList keeps adding to one list per node, so each call gets a tree of its own.
+        For Each root As String In {String.Empty, "root"}
+            Console.WriteLine("ToList(""" & root & """): " & String.Join(", ", store.LoadAll().ToList(root).Select(Function(n) n.Partition & ":" & n.SubPartition & "=" & CStr(CType(n, EntityStore.Contracts.EsEntity).value))))
+        Next
+    End Sub
+
+    Sub PrintNode(ByVal node As EntityStore.Contracts.EsNode, ByVal indent As String)
+        For Each child In node.Nodes
+            If TypeOf child Is EntityStore.Contracts.EsEntity Then
+                Console.WriteLine(indent & child.SubPartition & " = " & CStr(CType(child, EntityStore.Contracts.EsEntity).value))
+            Else
+                Console.WriteLine(indent & child.SubPartition & "/  (" & child.Partition & ")")
+                PrintNode(child, indent & "  ")
+            End If
+        Next
     End Sub
 
 End Module
