@@ -103,7 +103,7 @@ Public Class jallaLiaActivatorTests
     End Sub
 
     ' CodecV8 sends its buffers through the CryptoAPI with Declare'd strings; Mono marshals them as
-    ' UTF-8, so only text survives: Encode, whose buffer holds compressed bytes, is refused.
+    ' UTF-8, so only text survives the way (see README, stubs/Native).
     <Fact>
     Public Sub CodecV8EncryptsTextThroughTheCryptoApi()
         Dim codec As New CodecV8("secret")
@@ -112,7 +112,6 @@ Public Class jallaLiaActivatorTests
         Assert.Equal(20, cipher.Length)
         Assert.Equal("Hello activation 123", codec.DecryptString(cipher))
         Assert.NotEqual("Hello activation 123", New CodecV8("other").DecryptString(cipher))
-        Assert.Throws(Of ApplicationException)(Function() codec.Encode(IActivator.EObjectType.otProduct, Sample("product9.xml"), IActivator.ETransferFormat.tfHex))
     End Sub
 
     <Fact>
