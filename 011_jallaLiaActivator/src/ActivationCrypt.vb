@@ -137,13 +137,7 @@ Public NotInheritable Class ActivationCrypt
   Public Sub New(ByVal key As String)
     MyBase.New()
     appKey = key
-    For i As Integer = 0 To 255
-      Dim entry As Integer = i
-      For k As Integer = 0 To 7
-        entry = If((entry And 1) = 1, ((entry >> 1) And &H7FFFFFFF) Xor &HEDB88320, (entry >> 1) And &H7FFFFFFF)
-      Next
-      crcTable(i) = entry
-    Next
+    crcTable = CodecV8.NewCrcTable()
     crcInitialized = True
   End Sub
 

@@ -63,6 +63,15 @@ Public Class CodecV8
 
     Public Sub New(ByVal CryptKey As String)
         mCryptKey = CryptKey
+        ConvTable = NewCrcTable()
+        mInitialized = True
+    End Sub
+
+    ''' <summary>
+    ''' The CRC-32 lookup table; ActivationCrypt uses the same one.
+    ''' </summary>
+    Friend Shared Function NewCrcTable() As Long()
+        Dim ConvTable(255) As Long
         For I As Integer = 0 To 255
             Dim V1 As Long = I
             For K As Integer = 0 To 7
@@ -74,8 +83,8 @@ Public Class CodecV8
             Next
             ConvTable(I) = V1
         Next
-        mInitialized = True
-    End Sub
+        Return ConvTable
+    End Function
 
     Private Sub Source(ByVal Value As String)
         mSource = Value
