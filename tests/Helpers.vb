@@ -22,6 +22,10 @@ Module Helpers
         Return Log.GetEvents().Any(Function(e) CStr(e.MessageObject).Contains(text))
     End Function
 
+    Public Function SamplePath(ByVal ParamArray parts As String()) As String
+        Return Path.Combine({AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "samples"}.Concat(parts).ToArray())
+    End Function
+
     Public Function TempFile(ByVal text As String, Optional ByVal name As String = "file.xml") As FileInfo
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)

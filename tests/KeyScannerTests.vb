@@ -7,7 +7,7 @@ Imports Xunit
 Public Class KeyScannerTests
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("WMI_REPOSITORY", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "samples", "wmi", "repository.xml"))
+        Environment.SetEnvironmentVariable("WMI_REPOSITORY", SamplePath("wmi", "repository.xml"))
     End Sub
 
     Private Shared Function Scan(ByVal wmiClass As String, ByVal properties As String, Optional ByVal scanner As WMIScanner = Nothing) As List(Of String)

@@ -10,7 +10,7 @@ Public Class WcfServicesWorkerTests
 
     Private Shared ReadOnly Property SamplesDir As String
         Get
-            Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "samples", "licence")
+            Return SamplePath("licence")
         End Get
     End Property
 

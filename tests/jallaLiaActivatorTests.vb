@@ -8,7 +8,7 @@ Public Class jallaLiaActivatorTests
 
     Friend Shared Function Sample(ByVal name As String) As XmlElement
         Dim doc As New XmlDocument
-        doc.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "samples", "activation", name))
+        doc.Load(SamplePath("activation", name))
         Return doc.DocumentElement
     End Function
 
