@@ -154,6 +154,8 @@ Public Module Program
         For Each a As IActivation In installation.Activations
             Console.WriteLine("  activation " & a.GUID & " " & a.ActivationType.ToString() & " " & a.InfoType.ToString() & " " & CStr(a.Info) & ", demo " & a.IsDemo & ", modules " & a.ModulesValue)
         Next
+        installation.RemoveActivation(installation.Activations(0))
+        Console.WriteLine("after RemoveActivation: " & installation.Data)
         installation.AddActivation(installation.Activations(0))
         Console.WriteLine("after AddActivation: " & installation.Data)
         installation.RemoveAllActivations()

@@ -78,6 +78,25 @@ Public Class jallaLiaActivatorTests
         Assert.Contains("<activations><activation guid=", installation.Data)
     End Sub
 
+    <Fact>
+    Public Sub RemoveActivationRemovesOnlyThatActivation()
+        Dim xml As XmlElement = Sample("installation.xml")
+        Dim second As XmlElement = xml.SelectSingleNode("activations/activation").CloneNode(True)
+        second.SetAttribute("guid", "FFEEDDCCBBAA99887766554433221100")
+        xml.SelectSingleNode("activations").AppendChild(second)
+        Dim installation As New Installation(IActivator.EVersion.V9, xml)
+        Dim first As IActivation = installation.Activations(0)
+
+        installation.RemoveActivation(first)
+        Assert.DoesNotContain(first.GUID, installation.Data)
+        Assert.Contains("<activation guid=""FFEEDDCCBBAA99887766554433221100""", installation.Data)
+
+        ' Its GUID is gone from the XML now, so removing it again is removing an unknown GUID.
+        Dim before As String = installation.Data
+        installation.RemoveActivation(first)
+        Assert.Equal(before, installation.Data)
+    End Sub
+
     <Theory>
     <InlineData(IActivator.ETransferFormat.tfHex)>
     <InlineData(IActivator.ETransferFormat.tfUTF8)>

@@ -22,11 +22,11 @@ Public Class jallaLiaClientActivatorTests
         Assert.Equal("P-100|INST-2|ActivationCrypt|atHardware|itCount|30|5|True|False|PC-0815", provider.ActivationCode(IActivator.EInfoType.itCount, 30, 5, True, False))
     End Sub
 
-    ' ActivationHash takes Hex of the product id joined with the keys hash: text that is no number
-    ' raises, as written.
     <Fact>
-    Public Sub ActivationHashRaisesForAlphanumericHashes()
-        Assert.Throws(Of InvalidCastException)(Function() Example.Program.NewProvider("client", Product, Installation, "").ActivationHash)
+    Public Sub ActivationHashIsTheHexTextOfProductIdAndKeysHash()
+        Dim hash As String = Example.Program.NewProvider("client", Product, Installation, "").ActivationHash
+        Assert.NotEmpty(hash)
+        Assert.Equal(Crypt.String2Hex(Product.ProductID(Crypt) & Installation.KeysHash(Crypt)), hash)
     End Sub
 
     <Fact>

@@ -152,7 +152,7 @@ Public Class Activator
         Get
             Dim uActivatorHash As String
 
-            uActivatorHash = Hex(zProductID(zCrypt, zProduct) + zKeysSHA1Hash())
+            uActivatorHash = zCrypt.String2Hex(zProductID(zCrypt, zProduct) + zKeysSHA1Hash())
 
             Return (uActivatorHash)
 

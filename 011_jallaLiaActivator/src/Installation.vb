@@ -197,8 +197,9 @@ Public Class Installation
     Public Sub RemoveActivation(ByVal Activation As IActivation) Implements IInstallation.RemoveActivation
         Try
             Dim XmlActivations As XmlElement = _Installation.SelectSingleNode("activations")
+            Dim XmlActivation As XmlNode = XmlActivations.SelectSingleNode(ActivationNodeName & "[@" & ActivationData.IdentAttribute & "='" & Activation.GUID & "']")
 
-            XmlActivations.RemoveAll()
+            If XmlActivation IsNot Nothing Then XmlActivations.RemoveChild(XmlActivation)
         Catch
             Throw
         End Try
