@@ -71,7 +71,7 @@ Public Module Program
 
     ' The host's part for the WCF services worker: registrations, settings, options and the
     ' lifecycle calls. The host's own client worker reads client.xml beside the licence config.
-    Function StartWorker(ByVal licenceConfig As FileInfo, Optional ByVal runAfterInit As Boolean = True) As ClientService.Worker.WcfServices.Worker
+    Function StartWorker(ByVal licenceConfig As FileInfo, Optional ByVal runAfterInit As Boolean = True, Optional ByVal verify As Boolean = False) As ClientService.Worker.WcfServices.Worker
         Dim factory As ObjectFactory.Factory = NewFactory()
         factory.Register(Of Security.Contracts.ISecurity)(Function(a) New Security.SecurityStandIn())
         factory.Register(Of ConfigReader.Contracts.IConfigReader)(Function(a) New ConfigReader.Reader(CType(a(0), FileInfo)))
@@ -79,16 +79,16 @@ Public Module Program
         factory.Register(Of IServiceWorker)(Function(a) New ClientServiceHost.ClientWorker(New FileInfo(Path.Combine(licenceConfig.DirectoryName, "client.xml"))))
         Dim worker As New ClientService.Worker.WcfServices.Worker
         Dim log As ILog = LogManager.GetLogger("Host")
-        Console.WriteLine("RunBeforeInit: " & worker.RunBeforeInit(factory, licenceConfig, log, New ClientService.Core.Options(True)))
+        Console.WriteLine("RunBeforeInit: " & worker.RunBeforeInit(factory, licenceConfig, log, New ClientService.Core.Options(True) With {.Verify = verify}))
         worker.Initialize("WcfServices", 1, factory, licenceConfig, New ClientService.Core.Settings(factory, New ConfigReader.Reader(licenceConfig)))
         If runAfterInit Then Console.WriteLine("RunAfterInit: " & worker.RunAfterInit())
         Console.WriteLine("client registered: " & factory.ContainsKey("689209083"))
         Return worker
     End Function
 
-    ' worker <licenceconfig> <commandId> <data> [request]
+    ' worker <licenceconfig> <commandId> <data> [request] [verify]
     Sub RunWorker(ByVal args As String())
-        Dim worker = StartWorker(New FileInfo(args(1)))
+        Dim worker = StartWorker(New FileInfo(args(1)), verify:=args.Skip(4).Contains("verify"))
         Dim data As String = args(3)
         worker.DoWork(New Message(CInt(args(2)), args.Length > 4 AndAlso args(4) = "request"), data)
         Console.WriteLine("answer: " & data)
@@ -265,9 +265,8 @@ Public Module Program
         Next
         Dim tree As EntityStore.Contracts.EsNode = store.LoadAll()
         PrintNode(tree, String.Empty)
-        ' ToList keeps adding to one list per node, so each call gets a tree of its own.
         For Each root As String In {String.Empty, "root"}
-            Console.WriteLine("ToList(""" & root & """): " & String.Join(", ", store.LoadAll().ToList(root).Select(Function(n) n.Partition & ":" & n.SubPartition & "=" & CStr(CType(n, EntityStore.Contracts.EsEntity).value))))
+            Console.WriteLine("ToList(""" & root & """): " & String.Join(", ", tree.ToList(root).Select(Function(n) n.Partition & ":" & n.SubPartition & "=" & CStr(CType(n, EntityStore.Contracts.EsEntity).value))))
         Next
     End Sub
 

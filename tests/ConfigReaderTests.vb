@@ -25,15 +25,39 @@ Public Class ConfigReaderTests
     End Sub
 
     <Fact>
-    Public Sub ReloadServesTheNewFileOnceAnotherSectionWasRead()
-        Dim file = WriteConfig("<A><add name='k' value='1'/></A><B><add name='k' value='b'/></B>")
+    Public Sub ReloadServesTheNewFile()
+        Dim file = WriteConfig("<A><add name='k' value='1' Type='int32'/></A>")
         Dim reader As New Reader(file)
         Assert.Equal("1", reader.GetValue("A", "k", ""))
-        WriteConfig("<A><add name='k' value='2'/></A><B><add name='k' value='b'/></B>", file)
+        Assert.Equal(1, reader.GetValue(Of Integer)("A", "k", 0))
+        WriteConfig("<A><add name='k' value='2' Type='int32'/></A>", file)
         reader.Reload()
-        Assert.Equal("1", reader.GetValue("A", "k", ""))
-        Assert.Equal("b", reader.GetValue("B", "k", ""))
         Assert.Equal("2", reader.GetValue("A", "k", ""))
+        Assert.Equal(2, reader.GetValue(Of Integer)("A", "k", 0))
+    End Sub
+
+    <Fact>
+    Public Sub EachCacheHoldsTheSectionLastReadForIt()
+        Dim reader As New Reader(WriteConfig("<A><add name='k' value='1' Type='int32'/></A><B><add name='k' value='2' Type='int32'/></B>"))
+        Assert.Equal("1", reader.GetValue("A", "k", ""))
+        Assert.Empty(reader.GetValues("Nowhere"))
+        Assert.Equal("1", reader.GetValue("A", "k", ""))
+        Assert.Equal(1, reader.GetValue(Of Integer)("A", "k", 0))
+        Assert.Equal("2", reader.GetValue("B", "k", ""))
+        Assert.Equal(2, reader.GetValue(Of Integer)("B", "k", 0))
+    End Sub
+
+    <Fact>
+    Public Sub AReaderOfADocumentReportsWhatIsMissing()
+        Dim errors As New List(Of Exception)
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<configuration><sections><S><add name='k' value='v'/></S></sections></configuration>")
+        Dim reader As New Reader(doc, Sub(ex) errors.Add(ex))
+        Assert.Equal("d", reader.GetValue("S", "missing", "d"))
+        Assert.Empty(reader.GetValues("Nowhere"))
+        Assert.Equal(5, reader.GetValue(Of Integer)("Nowhere", "k", 5))
+        Assert.Equal(4, errors.Count)
+        Assert.DoesNotContain(errors, Function(ex) TypeOf ex Is NullReferenceException)
     End Sub
 
     <Fact>

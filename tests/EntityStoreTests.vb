@@ -21,12 +21,16 @@ Public Class EntityStoreTests
         Dim tree As EsNode = StoreOf("db.host", "db.port", "mail").LoadAll()
         Assert.Equal({"db", "mail"}, tree.Nodes.Select(Function(n) n.SubPartition))
         Dim db As EsNode = tree.Nodes.First()
-        Assert.Equal("db.host", db.Partition)
+        Assert.Equal("db", db.Partition)
         Assert.Same(tree, db.ParentNode)
-        Assert.Equal({"host=v:db.host"}, Leaves(db))
-        Dim port As EsNode = db.Nodes.Single(Function(n) TypeOf n IsNot EsEntity)
-        Assert.Equal({"port=v:db.port"}, Leaves(port))
-        Assert.Same(tree, port.ParentNode)
+        Assert.Equal({"host", "port"}, db.Nodes.Select(Function(n) n.SubPartition))
+        Assert.Empty(Leaves(db))
+        Dim host As EsNode = db.Nodes.First()
+        Assert.Equal("db.host", host.Partition)
+        Assert.Same(db, host.ParentNode)
+        Assert.Equal({"host=v:db.host"}, Leaves(host))
+        Assert.Same(host, host.Nodes.Single().ParentNode)
+        Assert.Equal({"port=v:db.port"}, Leaves(db.Nodes.Last()))
         Assert.Equal({"mail=v:mail"}, Leaves(tree.Nodes.Last()))
     End Sub
 
@@ -46,8 +50,7 @@ Public Class EntityStoreTests
         Assert.Equal({"db.host:host=v:db.host", "db.port:port=v:db.port", "mail:mail=v:mail"}, store.LoadAll().ToList(Nothing).Select(Function(n) n.Partition & ":" & n.SubPartition & "=" & CStr(CType(n, EsEntity).value)))
         Dim tree As EsNode = store.LoadAll()
         Assert.True(tree.ToList("root").All(Function(n) n.Partition = "root" AndAlso n.ParentNode Is Nothing))
-        ' The list is kept per node, so a second call on the same node adds to it.
-        Assert.Equal(6, tree.ToList("root").Count)
+        Assert.Equal(3, tree.ToList("root").Count)
     End Sub
 
 End Class

@@ -34,11 +34,11 @@ Public Class WcfServicesWorkerTests
     Public Sub CommandListReadsTheCmdListSection()
         Dim settings As ConnectionSettings = CommandsOf("<add ID='1' Cmd='RemoteRequest'/><add ID='5' Cmd='AppUpdate'/>")
         Assert.Equal("AppUpdate", settings.CommandList()(5))
-        Assert.Equal("1:RemoteRequest, 5:AppUpdate,", settings.StringCommandList())
+        Assert.Equal("1:RemoteRequest, 5:AppUpdate", settings.StringCommandList())
 
         Assert.Throws(Of InvalidCastException)(Function() CommandsOf("<add ID='x' Cmd='a'/>").CommandList())
         Assert.Throws(Of ArgumentException)(Function() CommandsOf("<add ID='1' Cmd='a'/><add ID='1' Cmd='b'/>").CommandList())
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() CommandsOf("").StringCommandList())
+        Assert.Equal(String.Empty, CommandsOf("").StringCommandList())
     End Sub
 
     <Fact>
@@ -86,11 +86,11 @@ Public Class WcfServicesWorkerTests
         Assert.Equal("689205506", Run(worker, 4, "insert into t values (1)"))
 
         Dim update As String = Run(worker, 5, "9.0.0")
-        Assert.Equal("<?xml version=""1.0"" encoding=""utf-8""?><Client Version=""9.0.0"" Name=""Workstation-1"" />", Encoding.UTF8.GetString(Convert.FromBase64String(update)))
+        Assert.StartsWith("3004:", update)
+        Assert.Equal("<?xml version=""1.0"" encoding=""utf-8""?><Client Version=""9.0.0"" Name=""Workstation-1"" />", Encoding.UTF8.GetString(Convert.FromBase64String(update.Substring(5))))
 
-        Dim target As String = Path.Combine(config.DirectoryName, "out")
-        Assert.Equal("689205506", Run(worker, 101, "hello.txt|" & target & "|content"))
-        Assert.Equal("hello.txt", File.ReadAllText(target & "|content"))
+        Assert.Equal("689205506", Run(worker, 101, "hello.txt|" & config.DirectoryName & "|content"))
+        Assert.Equal("content", File.ReadAllText(Path.Combine(config.DirectoryName, "hello.txt")))
         Assert.StartsWith("Err:", Run(worker, 101, "only-a-name"))
 
         Assert.Equal("3544:ping, My Name: WcfServices", Run(worker, 32, "ping"))
@@ -101,6 +101,30 @@ Public Class WcfServicesWorkerTests
         Dim proxy As String = New ProxySettings With {.ProxyUrl = "http://proxy.local:8080/"}.Serialize()
         Assert.Equal("Err:Expression must evaluate to a node-set.", Run(worker, 400, proxy))
         Assert.StartsWith("Err:", Run(worker, 400, "no proxy"))
+    End Sub
+
+    <Fact>
+    Public Sub AServerErrorReachesTheCaller()
+        Dim worker As Worker = Example.Program.StartWorker(NewConfig())
+        ServiceLocator.Resolve(Of LizenzService.Contracts.IWCFClient)("689209083", Nothing).Responder.Failure = "disk full"
+        Assert.Equal("Err:disk full", Run(worker, 4, "insert into t values (1)"))
+        Assert.Equal("Err:disk full", Run(worker, 5, "9.0.0"))
+    End Sub
+
+    <Fact>
+    Public Sub VerifyWarnsWhenNothingVerifiedTheApplication()
+        Dim folder As String = Path.GetDirectoryName(GetType(Worker).Assembly.Location)
+        Dim marker As String = String.Concat(folder, "\PGFotos\lastUpdateIsOkey.txt")
+        Directory.CreateDirectory(Path.Combine(folder, "PGFotos"))
+        File.WriteAllText(marker, "8.0.1")
+        Try
+            Log.Clear()
+            Example.Program.StartWorker(NewConfig(), verify:=True)
+            Assert.True(Logged("Could not verify the Application!"))
+            Assert.False(Logged("Verify is done."))
+        Finally
+            File.Delete(marker)
+        End Try
     End Sub
 
     <Fact>

@@ -31,9 +31,8 @@ Public MustInherit Class WorkerSettings
       For Each cmdItem As KeyValuePair(Of Integer, String) In CommandList()
         listString = listString & cmdItem.Key.ToString & ":" & cmdItem.Value & ", "
       Next
-      ' Cuts only the final space. {1:"a", 2:"b"} gives "1:a, 2:b,", and an empty list makes
-      ' Substring throw.
-      Return listString.Substring(0, listString.Length - 1)
+      ' Cuts the final ", ". {1:"a", 2:"b"} gives "1:a, 2:b", and an empty list gives "".
+      Return If(listString.Length > 1, listString.Substring(0, listString.Length - 2), listString)
 
     Catch
       Throw

@@ -98,6 +98,7 @@ Public Class WMIScanner
             Dim fieldList As String = Me.KeyQuery(propertyList)
             Dim selQuery As String() = Me.SelectQuery(propertyList)
             Dim propertyList2 As IList(Of PropertyData) = Nothing
+            If Me.Search IsNot Nothing Then Me.Search.Dispose()
             If Not (Me.MgScope Is Nothing) Then
                 Me.Search = New ManagementObjectSearcher(Me.MgScope, New ObjectQuery("Select " + fieldList + " from " + wmiClass))
             Else

@@ -253,11 +253,11 @@ Public Class Worker
                     clientxml.LoadXml(myString)
                     clientxml.DocumentElement.Attributes(0).Value = msg
                     smessages = Convert.ToBase64String(fBody.GetBytes(clientxml.OuterXml))
-                    Me.m_Client.Responder.SendRequest(3004, smessages)
+                    smessages = Me.m_Client.Responder.SendRequest(3004, smessages)
                     If (smessages.Substring(0, 4) <> "Err:") Then
                         m_Log.Debug(StringTable.GetString(689205635))
-                        msg = smessages
                     End If
+                    msg = smessages
                 Else
                     msg = "Err: ClientServiceWorker is not init!"
                 End If
@@ -266,6 +266,7 @@ Public Class Worker
             End If
         Catch ex As Exception
             m_Log.Error(ex.Message, ex)
+            msg = "Err:" & ex.Message
         End Try
     End Sub
     ''' <summary>
@@ -275,7 +276,7 @@ Public Class Worker
     ''' <remarks></remarks>
     Private Sub WriteInDatabase(ByRef sSqlStats As String)
         Try
-            Me.m_Client.Responder.SendRequest(3004, sSqlStats)
+            sSqlStats = Me.m_Client.Responder.SendRequest(3004, sSqlStats)
             If (sSqlStats.Substring(0, 4) <> "Err:") Then
                 m_Log.Debug(StringTable.GetString(689205635))
                 sSqlStats = StringTable.GetString(689205506)
@@ -295,16 +296,19 @@ Public Class Worker
 
             Dim sFileName As String = String.Empty
             Dim sFilePath As String = String.Empty
+            Dim sContent As String = String.Empty
             Dim sMsg() As String = Split(msg, "|")
             If (msg.Substring(0, 2) = StringTable.GetString(689207087)) Then
                 sFileName = StringTable.GetString(689207087) & sMsg(2)
-                sFilePath = sMsg(3) & "|" & sMsg(4)
+                sFilePath = sMsg(3)
+                sContent = sMsg(4)
             Else
                 sFileName = sMsg(0)
-                sFilePath = sMsg(1) & "|" & sMsg(2)
+                sFilePath = sMsg(1)
+                sContent = sMsg(2)
             End If
 
-            IO.File.WriteAllText(sFilePath, sFileName)
+            IO.File.WriteAllText(IO.Path.Combine(sFilePath, sFileName), sContent)
 
 
             msg = StringTable.GetString(689205506)
@@ -873,7 +877,7 @@ Public Class Worker
                         Dim msg As String = String.Concat("Err:Diese Mashine befindet sich im Check! Version:", IO.File.ReadAllText(filemarkeNoUpdate.FullName))
 
                         Me.DoWork(Message, msg)
-                        If msg.Length > 0 Then
+                        If msg.Length > 0 AndAlso Left(msg, 4) <> "Err:" Then
                             Me.m_Log.Info("Verify is done.")
                         Else
                             m_Log.Warn("Could not verify the Application!")
@@ -882,7 +886,7 @@ Public Class Worker
                         Me.m_Log.Warn(String.Concat("The file ", filemarkeNoUpdate.FullName, " are not exists! No Verify will be done."))
                     End If
                 End If
-                Me.m_DebugAnswers = Boolean.TryParse(CStr(Me.m_Settings.GetValue(StringTable.GetString(689207443), StringTable.GetString(689206655))), False)
+                Boolean.TryParse(CStr(Me.m_Settings.GetValue(StringTable.GetString(689207443), StringTable.GetString(689206655))), Me.m_DebugAnswers)
                 _IsInit = True
             End If
             Return True

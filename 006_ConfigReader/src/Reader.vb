@@ -23,6 +23,11 @@ Public Class Reader
     Private mCacheSection As String = String.Empty = "True"
 
     ''' <summary>
+    ''' Caching variable for the name of the section held by the typed values
+    ''' </summary>
+    Private mTupledCacheSection As String = String.Empty
+
+    ''' <summary>
     ''' Caching variable for the name of the identifying column...
     ''' </summary>
     Private mStrIdentifier As String = "name"
@@ -63,8 +68,8 @@ Public Class Reader
     End Sub
 
     ''' <summary>
-    ''' XmlDocument constructors leave mConfigFile as Nothing, so Reload and any path using
-    ''' mConfigFile need a FileInfo constructor.
+    ''' XmlDocument constructors leave mConfigFile as Nothing, so Reload needs a FileInfo
+    ''' constructor and the messages then name no file.
     ''' </summary>
     Public Sub New(ByVal configFile As XmlDocument)
         Me.mXmlDocument = configFile
@@ -145,8 +150,9 @@ Public Class Reader
     ''' Reload the Config File
     ''' </summary>
     Public Sub Reload() Implements IConfigReader.Reload
-        ' Cached value collections are not cleared, so a section already read is served from
-        ' the cache until another section is requested.
+        ' The cached value collections are cleared, so the next read comes from the new file.
+        Me.mStrValueCollections = Nothing
+        Me.mTupledValueCollections = Nothing
         Me.SetupXmlReader()
     End Sub
 
@@ -174,9 +180,6 @@ Public Class Reader
         ' compare case-insensitively through ToLower.
         Dim node As XmlNode = (From sections As Object In Me.mXmlDocument.DocumentElement.SelectSingleNode("sections").ChildNodes Where sections.Name.ToLower = section.ToLower Select sections).FirstOrDefault
         If (node IsNot Nothing) Then
-            ' Only a found section updates the cache key; a missing section leaves the
-            ' previous key in place.
-            Me.mCacheSection = section.ToLower
             Return node
         Else
             Return Nothing
@@ -262,12 +265,13 @@ Public Class Reader
     Public Function GetValues(ByVal section As String) As Dictionary(Of String, String) Implements IConfigReader.GetValues
 
         ' Or evaluates both sides, so a Nothing section throws here even on the first call.
-        ' The cache is rebuilt only when empty or when the last section found by GetSection
-        ' differs.
+        ' The cache is rebuilt only when empty or when the last section read here differs,
+        ' found or not.
         If (Me.mStrValueCollections Is Nothing) Or (Not Me.mCacheSection = section.ToLower) Then
             Me.mStrValueCollections = New Dictionary(Of String, String)
 
             Dim node As XmlNode = Me.GetSection(section)
+            Me.mCacheSection = section.ToLower
 
             If (node IsNot Nothing) Then
                 For Each xNode As XmlNode In node.ChildNodes
@@ -283,7 +287,7 @@ Public Class Reader
             Else
                 ' A missing section is reported through the handler rather than thrown, and
                 ' the caller gets an empty collection.
-                Me.HandleException(New ArgumentException("The Section: " & section & " could not be found in the document " & Me.mConfigFile.FullName & "."))
+                Me.HandleException(New ArgumentException("The Section: " & section & " could not be found in the document " & Me.mConfigFile?.FullName & "."))
             End If
 
         End If
@@ -311,7 +315,7 @@ Public Class Reader
             Return val
 
         Catch ex As Exception
-            Me.HandleException(New ArgumentException(String.Format("The identifier {0} does not exist in the config file {1}... returning the default value {2}.", key, Path.GetFileName(Me.mConfigFile.FullName), [default])))
+            Me.HandleException(New ArgumentException(String.Format("The identifier {0} does not exist in the config file {1}... returning the default value {2}.", key, Path.GetFileName(Me.mConfigFile?.FullName), [default])))
             Return [default]
         End Try
 
@@ -328,12 +332,12 @@ Public Class Reader
 
         Try
 
-            ' Same cache rule as the string version, and it reads the same mCacheSection that
-            ' GetSection sets for both.
-            If (Me.mTupledValueCollections Is Nothing) Or (Not Me.mCacheSection = section.ToLower) Then
+            ' Same cache rule as the string version, with a section name of its own.
+            If (Me.mTupledValueCollections Is Nothing) Or (Not Me.mTupledCacheSection = section.ToLower) Then
                 Me.mTupledValueCollections = New Dictionary(Of String, Tuple(Of Object, Type))
 
                 Dim node As XmlNode = Me.GetSection(section)
+                Me.mTupledCacheSection = section.ToLower
 
                 If (node IsNot Nothing) Then
                     For Each xNode As XmlNode In node.ChildNodes
@@ -366,7 +370,7 @@ Public Class Reader
 
                             Else
 
-                                Me.HandleException(New ArgumentException(String.Format("The value: {0} specified with the Key: {1} is formatted incorrectly and cannot be converted to the expected DataType: {2}.", name, Path.GetFileName(Me.mConfigFile.FullName), strvalue)))
+                                Me.HandleException(New ArgumentException(String.Format("The value: {0} specified with the Key: {1} is formatted incorrectly and cannot be converted to the expected DataType: {2}.", name, Path.GetFileName(Me.mConfigFile?.FullName), strvalue)))
 
                             End If
 
@@ -375,7 +379,7 @@ Public Class Reader
                 Else
                     ' Raised inside the Try, so it reaches the handler below and the method
                     ' still returns the fresh empty collection.
-                    Throw New ArgumentException("The Section: " & section & " could not be found in the document " & Path.GetFileName(Me.mConfigFile.FullName) & ".")
+                    Throw New ArgumentException("The Section: " & section & " could not be found in the document " & Path.GetFileName(Me.mConfigFile?.FullName) & ".")
                 End If
 
             End If
@@ -410,7 +414,7 @@ Public Class Reader
                 ' default.
                 Return CType(val.Item1, T)
             Else
-                Throw New Exception(String.Format("The identifier {0} does not exist in the config file {1}... returning the default value.", key, Path.GetFileName(Me.mConfigFile.FullName)))
+                Throw New Exception(String.Format("The identifier {0} does not exist in the config file {1}... returning the default value.", key, Path.GetFileName(Me.mConfigFile?.FullName)))
             End If
 
         Catch ex As Exception

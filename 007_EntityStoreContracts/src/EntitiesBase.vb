@@ -77,17 +77,17 @@ Public MustInherit Class EntitiesBase
                     ' one branch.
                     Dim lnNode As EsNode = lnCurrent.Nodes.Where(Function(o) o.SubPartition = inc).Select(Function(o) o).FirstOrDefault()
                     If lnNode Is Nothing Then
-                        ' The new node's Partition is the whole key path, not the segment. Its
-                        ' parent is always the root.
-                        Dim o1 As EsNode = New EsNode(keyPath, inc, lnPartition)
-                        ' Picks the items whose Partition equals the whole key path.
+                        ' The new node's Partition is the key path up to this segment. Its
+                        ' parent is the node above it.
+                        Dim o1 As EsNode = New EsNode(If(lnCurrent Is lnPartition, inc, lnCurrent.Partition & "." & inc), inc, lnCurrent)
+                        ' Picks the items whose Partition equals that key path.
                         Dim prts As List(Of Object) = (From o As Object In keys Where o.Partition = o1.Partition Select o).ToList()
 
                         For Each iprt As Object In prts
                             Dim entity As Object = Load(CStr(iprt.Key), CStr(iprt.Partition))
                             ' The item's value member becomes the leaf's key, and the loaded
                             ' object becomes its value.
-                            o1.Nodes.Add(New EsEntity(iprt.value, iprt.Partition, entity, lnPartition))
+                            o1.Nodes.Add(New EsEntity(iprt.value, iprt.Partition, entity, o1))
                         Next
                         lnCurrent.Nodes.Add(o1)
                         lnCurrent = o1

@@ -105,8 +105,9 @@ Public Class EsNode
 
     Private Function GetGrid(ByVal oPartition As String, ByVal nodeChild As EsNode) As IList(Of EsNode)
         ' A Static local keeps one list per EsNode instance. Recursive calls run on Me, so
-        ' every level appends to this same list.
+        ' every level appends to this same list; the call for Me starts a new one.
         Static lst As New List(Of EsNode)()
+        If nodeChild Is Me Then lst = New List(Of EsNode)()
 
         For Each idx As EsNode In nodeChild.Nodes
             ' Branches are walked and not copied. Only leaves reach the Else part.

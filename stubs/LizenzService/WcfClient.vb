@@ -1,6 +1,6 @@
 ' Stand-in for the licence web service client and the remote licence server behind it: an
-' in-process responder that records each request and answers from what it was sent. As a licence
-' server stand-in it never hands out a licence number.
+' in-process responder that records each request and answers from what it was sent; a test can
+' make it answer an error instead. As a licence server stand-in it never hands out a licence number.
 Imports System.Net
 
 Namespace LizenzService.Contracts
@@ -30,9 +30,15 @@ Namespace LizenzService.Core
         End Sub
 
         ''' <summary>
+        ''' Set by a test to make the server fail: SendRequest then answers "Err:" and this text.
+        ''' </summary>
+        Public Property Failure As String
+
+        ''' <summary>
         ''' Answers at once: the request type and the data it was sent.
         ''' </summary>
         Public Function SendRequest(ByVal type As Integer, ByVal data As String) As String
+            If Failure IsNot Nothing Then Return "Err:" & Failure
             Return type & ":" & data
         End Function
 
