@@ -65,10 +65,6 @@ Public Class Worker
                             If sMsg.Count > 0 Then
                                 Dat = sMsg(0)
                             End If
-                            If sMsg.Count > 1 Then
-                                Dim Conn As String = sMsg(1)
-
-                            End If
                             Data = Dat
                         Catch
 
@@ -113,7 +109,7 @@ Public Class Worker
     Private Sub RemoteRequest(ByVal CommandID As Integer, ByVal request As Boolean, ByRef msg As String)
         Try
 
-            Dim sMsewwwg() As String = Split(msg, "|")
+            Dim sMsg() As String = Split(msg, "|")
             Dim LastRequest As String = String.Empty
             Dim Answer As String = String.Empty
             Try
@@ -136,20 +132,20 @@ Public Class Worker
                     If (sMsgTypes = 9) Then
                         'Version 2
 
-                        If (sMsewwwg.Length > 4) Then
-                            sMethode = StringTable.GetString(689207087) & sMsewwwg(4)
-                            If (sMsewwwg.Length > 5) Then
-                                Message = sMsewwwg(5)
+                        If (sMsg.Length > 4) Then
+                            sMethode = StringTable.GetString(689207087) & sMsg(4)
+                            If (sMsg.Length > 5) Then
+                                Message = sMsg(5)
                             End If
                         Else
                             Throw New ArgumentException(StringTable.GetString(689207167) & msg & StringTable.GetString(689207047))
                         End If
                     Else
                         'Version 1
-                        If (sMsewwwg.Length > 3) Then
-                            sMethode = sMsewwwg(2)
-                            If (sMsewwwg.Length > 3) Then
-                                Message = sMsewwwg(3)
+                        If (sMsg.Length > 3) Then
+                            sMethode = sMsg(2)
+                            If (sMsg.Length > 3) Then
+                                Message = sMsg(3)
                             End If
                         Else
                             Throw New ArgumentException(StringTable.GetString(689207130) & msg & StringTable.GetString(689207047))
@@ -172,13 +168,13 @@ Public Class Worker
                     Select Case CommandID
                         Case 1
                             'Message = methode|data|conid
-                            LastRequest = Me.m_Client.Responder.Request(CInt(sMsewwwg(0)), sMsewwwg(1), sMethode)
+                            LastRequest = Me.m_Client.Responder.Request(CInt(sMsg(0)), sMsg(1), sMethode)
                         Case 2
                             'Message = methode||data|conid
                             If (Not String.IsNullOrEmpty(Message)) Then
-                                LastRequest = Me.m_Client.Responder.Request2(CInt(sMsewwwg(0)), sMsewwwg(1), sMethode, Message)
+                                LastRequest = Me.m_Client.Responder.Request2(CInt(sMsg(0)), sMsg(1), sMethode, Message)
                             Else
-                                LastRequest = Me.m_Client.Responder.Request(CInt(sMsewwwg(0)), sMsewwwg(1), sMethode)
+                                LastRequest = Me.m_Client.Responder.Request(CInt(sMsg(0)), sMsg(1), sMethode)
                             End If
 
                     End Select
@@ -401,7 +397,7 @@ Public Class Worker
                 End Try
 
                 Try
-                    If CType(xnTeileList.SelectSingleNode(StringTable.GetString(689206198)), XmlElement) Is Nothing Then
+                    If xnTeileList.SelectSingleNode(StringTable.GetString(689206198)) Is Nothing Then
                         Dim xnNewTeil As XmlElement = xdLizenz.CreateElement("Teil")
                         xnNewTeil.SetAttribute("Name", StringTable.GetString(689206643))
                         xnNewTeil.SetAttribute("Visible", StringTable.GetString(689206156))
