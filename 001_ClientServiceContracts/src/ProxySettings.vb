@@ -176,8 +176,8 @@ Public Class ProxySettings
   Public Function Serialize() As String Implements IProxySettings.Serialize
     Try
       Using ms As New MemoryStream
-        Dim formattor As New BinaryFormatter
-        formattor.Serialize(ms, Me)
+        Dim formatter As New BinaryFormatter
+        formatter.Serialize(ms, Me)
         Return Convert.ToBase64String(ms.ToArray)
 
       End Using
@@ -195,8 +195,7 @@ Public Class ProxySettings
     If assemblyName.Name = args.Name Then
       Return Nothing
     Else
-      Dim newAssembly As Assembly = DirectCast(sender, AppDomain).Load(assemblyName.Name)
-      Return newAssembly
+      Return DirectCast(sender, AppDomain).Load(assemblyName.Name)
     End If
   End Function
 
@@ -224,12 +223,12 @@ Public Class ProxySettings
       Using ms As New MemoryStream
         Dim data As Byte() = Convert.FromBase64String(serStr)
         ms.Write(data, 0, data.Length)
-        Dim formattor As New BinaryFormatter
-        formattor.Binder = New ProxySettingsBinder
+        Dim formatter As New BinaryFormatter
+        formatter.Binder = New ProxySettingsBinder
         ' Rewinds after Write. Otherwise the formatter would start reading at the end of the
         ' stream.
         ms.Position = 0
-        Return DirectCast(DeserializeByAnotherAppDomain(formattor, ms), ProxySettings)
+        Return DirectCast(DeserializeByAnotherAppDomain(formatter, ms), ProxySettings)
 
       End Using
     Catch

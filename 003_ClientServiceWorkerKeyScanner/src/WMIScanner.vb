@@ -111,7 +111,6 @@ Public Class WMIScanner
                     ' instance that fails the filter gets an empty list, so it raises no
                     ' events.
                     If selQuery.Length > 1 Then
-                        Call (From p In data.Properties.Cast(Of PropertyData)() Select p).Where(Function(p) p.Name = selQuery(0) And p.Value = selQuery(1)).FirstOrDefault()
                         If (From p In data.Properties.Cast(Of PropertyData)() Select p).Where(Function(p) p.Name = selQuery(0) And p.Value = selQuery(1)).FirstOrDefault() IsNot Nothing Then
                             propertyList2 = (From p In data.Properties.Cast(Of PropertyData)() Select p).ToList()
                         Else
