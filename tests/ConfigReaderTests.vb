@@ -13,10 +13,11 @@ Public Class ConfigReaderTests
     <Fact>
     Public Sub ReadsStringAndTypedValuesAndFallsBackToTheDefault()
         Dim errors As New List(Of String)
-        Dim reader As New Reader(WriteConfig("<Service><add name='Name' value='Svc' Type='string'/><add name='Port' value='8512' Type='int32'/></Service>"), Sub(ex) errors.Add(ex.Message))
+        Dim reader As New Reader(WriteConfig("<Service><add name='Name' value='Svc' Type='string'/><add name='Port' value='8512' Type='int32'/><add name='Big' value='9000000000' Type='long'/></Service>"), Sub(ex) errors.Add(ex.Message))
 
         Assert.Equal("Svc", reader.GetValue("Service", "name", "x"))
         Assert.Equal(8512, reader.GetValue(Of Integer)("Service", "Port", 0))
+        Assert.Equal(9000000000L, reader.GetValue(Of Long)("Service", "Big", 0L))
         Assert.Empty(errors)
         Assert.Equal("x", reader.GetValue("Service", "Missing", "x"))
         Assert.Equal(7, reader.GetValue(Of Integer)("Service", "Missing", 7))

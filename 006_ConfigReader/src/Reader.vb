@@ -20,7 +20,7 @@ Public Class Reader
     ''' <summary>
     ''' Caching variable for the name of the section
     ''' </summary>
-    Private mCacheSection As String = String.Empty = "True"
+    Private mCacheSection As String = String.Empty
 
     ''' <summary>
     ''' Caching variable for the name of the section held by the typed values
@@ -178,12 +178,7 @@ Public Class Reader
     Public Function GetSection(ByVal section As String) As XmlNode Implements IConfigReader.GetSection
         ' The root must hold a "sections" element whose children are the sections; names
         ' compare case-insensitively through ToLower.
-        Dim node As XmlNode = (From sections As Object In Me.mXmlDocument.DocumentElement.SelectSingleNode("sections").ChildNodes Where sections.Name.ToLower = section.ToLower Select sections).FirstOrDefault
-        If (node IsNot Nothing) Then
-            Return node
-        Else
-            Return Nothing
-        End If
+        Return (From sections As Object In Me.mXmlDocument.DocumentElement.SelectSingleNode("sections").ChildNodes Where sections.Name.ToLower = section.ToLower Select sections).FirstOrDefault
     End Function
 
     Private Sub HandleException(ByVal ex As Exception)
@@ -196,7 +191,8 @@ Public Class Reader
 
     ''' <summary>
     ''' Type names match .NET type names in lower case, e.g. "int32", "datetime", "int16",
-    ''' "single". An empty or unknown name sets errored and hands back the raw string.
+    ''' "single"; "integer" and "long" are read as Int32 and Int64 too. An empty or unknown name
+    ''' sets errored and hands back the raw string.
     ''' </summary>
     Private Function GetEnumeratedObject(ByVal TypeNameString As String, ByVal value As String, ByRef errored As Boolean) As Object
 
@@ -213,8 +209,8 @@ Public Class Reader
             Case GetType(Double).Name.ToLower : errored = Not Double.TryParse(value, reVal)
             Case GetType(Guid).Name.ToLower : errored = Not Guid.TryParse(value, reVal)
             Case GetType(Short).Name.ToLower : errored = Not Short.TryParse(value, reVal)
-            Case GetType(Integer).Name.ToLower, "integer_alias" : errored = Not Integer.TryParse(value, reVal)
-            Case GetType(Long).Name.ToLower, "long_alias" : errored = Not Long.TryParse(value, reVal)
+            Case GetType(Integer).Name.ToLower, "integer" : errored = Not Integer.TryParse(value, reVal)
+            Case GetType(Long).Name.ToLower, "long" : errored = Not Long.TryParse(value, reVal)
             Case GetType(SByte).Name.ToLower : errored = Not SByte.TryParse(value, reVal)
             Case GetType(Single).Name.ToLower : errored = Not Single.TryParse(value, reVal)
             Case GetType(String).Name.ToLower : errored = False : reVal = value
@@ -240,9 +236,8 @@ Public Class Reader
     Private Function GetValue(ByVal element As XmlElement, ByVal identifier As String) As String
 
         Try
-            ' Attribute names compare case-insensitively; the collection is enumerated as
-            ' Object and then cast.
-            Dim reVal As XmlAttribute = (From att As XmlAttribute In (From val As Object In element.Attributes Select DirectCast(val, XmlAttribute)) Where att.Name.ToLower = identifier.ToLower Select att).FirstOrDefault
+            ' Attribute names compare case-insensitively.
+            Dim reVal As XmlAttribute = (From att As XmlAttribute In element.Attributes Where att.Name.ToLower = identifier.ToLower Select att).FirstOrDefault
             If (reVal IsNot Nothing) Then
                 Return reVal.Value
             Else
@@ -311,8 +306,7 @@ Public Class Reader
 
             ' First throws when the key is absent; the catch below turns that and any other
             ' error into the default.
-            Dim val As String = (From value As KeyValuePair(Of String, String) In Me.GetValues(section) Where value.Key.ToLower = key.ToLower() Select value).First.Value
-            Return val
+            Return (From value As KeyValuePair(Of String, String) In Me.GetValues(section) Where value.Key.ToLower = key.ToLower() Select value).First.Value
 
         Catch ex As Exception
             Me.HandleException(New ArgumentException(String.Format("The identifier {0} does not exist in the config file {1}... returning the default value {2}.", key, Path.GetFileName(Me.mConfigFile?.FullName), [default])))
