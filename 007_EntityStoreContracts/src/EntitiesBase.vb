@@ -56,7 +56,6 @@ Public MustInherit Class EntitiesBase
         Try
             partition = Normalize(partition)
 
-            Dim lnPartitions As EsNode
             Dim lnPartition As EsNode = New EsNode(partition, String.Empty, Nothing)
             Dim lnCurrent As EsNode = Nothing
 
@@ -75,7 +74,7 @@ Public MustInherit Class EntitiesBase
                 For Each inc As String In arKeys
                     ' Reuses a child with the same segment, so keys that share a prefix share
                     ' one branch.
-                    Dim lnNode As EsNode = lnCurrent.Nodes.Where(Function(o) o.SubPartition = inc).Select(Function(o) o).FirstOrDefault()
+                    Dim lnNode As EsNode = lnCurrent.Nodes.Where(Function(o) o.SubPartition = inc).FirstOrDefault()
                     If lnNode Is Nothing Then
                         ' The new node's Partition is the key path up to this segment. Its
                         ' parent is the node above it.
@@ -96,8 +95,7 @@ Public MustInherit Class EntitiesBase
                     End If
                 Next
             Next
-            lnPartitions = lnPartition
-            Return lnPartitions
+            Return lnPartition
         Catch
             Throw
         End Try

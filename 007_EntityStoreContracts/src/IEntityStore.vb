@@ -121,8 +121,6 @@ Public Class EsNode
                 Dim Partition As String = oPartition
                 If String.IsNullOrEmpty(Partition) Then
                     Partition = oEntity.Partition
-                Else
-                    Partition = Partition
                 End If
                 ' The copy takes the entity's SubPartition as its key and keeps the same value
                 ' object. Its parent is this node's ParentNode, not the leaf's.
