@@ -94,7 +94,7 @@ Public Class CodecV8
         Result = mResult
     End Function
 
-    Private Sub Decrypter100()
+    Private Sub Decrypter8()
         Dim hHash As Integer 'Hash handle
         Dim hProv As Integer 'Provider handle
         Dim hCryptKey As Integer 'CryptKey handle
@@ -139,7 +139,7 @@ Public Class CodecV8
         End Try
     End Sub
 
-    Private Sub Encrypter100Ex()
+    Private Sub Encrypter8Ex()
         Dim hHash As Integer
         Dim hProv As Integer
         Dim clear As String
@@ -310,7 +310,7 @@ Public Class CodecV8
     Public Function EncryptString(ByVal Str As String) As String Implements Contracts.ICodec.EncryptString
         Try
             Source(Str)
-            Encrypter100Ex()
+            Encrypter8Ex()
             Return Result()
         Catch
             Throw
@@ -320,7 +320,7 @@ Public Class CodecV8
     Public Function DecryptString(ByVal Str As String) As String Implements Contracts.ICodec.DecryptString
         Try
             Source(Str)
-            Decrypter100()
+            Decrypter8()
             Return Result()
         Catch
             Throw

@@ -9,7 +9,7 @@ Public Class CodecV9
     Private pvtECryptKey As String = String.Empty
     Private pvtESalt As String = String.Empty
     Private pvtHashName As String = "SHA1"
-    Private pvtPasswordIterationKount As Integer = 2
+    Private pvtPasswordIterationCount As Integer = 2
     Private pvtIVector As String = "@1B2c3D4e5F6g7H8"
     Private pvtKeySize As Integer = 256
     Private ConvTable(255) As Integer
@@ -34,7 +34,7 @@ Public Class CodecV9
         saltValueBytes = Encoding.ASCII.GetBytes(Me.pvtESalt)
         passwordBytes = Buffer
         derivedPassword = New PasswordDeriveBytes(Me.pvtECryptKey, saltValueBytes, Me.pvtHashName,
-                         Me.pvtPasswordIterationKount)
+                         Me.pvtPasswordIterationCount)
         keyBytes = derivedPassword.GetBytes(Me.pvtKeySize \ 8)
         mgr.Mode = CipherMode.CBC
         Block = mgr.CreateDecryptor(keyBytes, initVectorBytes)
@@ -58,7 +58,7 @@ Public Class CodecV9
         saltValueBytes = Encoding.ASCII.GetBytes(Me.pvtESalt)
         passwordBytes = Buffer
         derivedPassword = New PasswordDeriveBytes(Me.pvtECryptKey, saltValueBytes, Me.pvtHashName,
-                         Me.pvtPasswordIterationKount)
+                         Me.pvtPasswordIterationCount)
         keyBytes = derivedPassword.GetBytes(Me.pvtKeySize \ 8)
         mgr.Mode = CipherMode.CBC
         Dim Block As ICryptoTransform = mgr.CreateEncryptor(keyBytes, initVectorBytes)

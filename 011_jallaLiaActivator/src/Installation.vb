@@ -165,7 +165,7 @@ Public Class Installation
             XmlActivation.SetAttribute(AttributeNameProductCode, Activation.ProductCode)
             ' Enums are stored as their integer values, and flags as ValueTrue or ValueFalse.
             XmlActivation.SetAttribute(ActivationTypeAttributeName, CInt(Activation.ActivationType).ToString)
-            XmlActivation.SetAttribute(InfoType, CInt(Activation.InfoType).ToString)
+            XmlActivation.SetAttribute(InfoTypeAttributeName, CInt(Activation.InfoType).ToString)
             XmlActivation.SetAttribute(InfoAttributeName, Activation.Info.ToString)
             XmlActivation.SetAttribute(DemoAttributeName, IIf(Activation.IsDemo, ValueTrue, ValueFalse))
             XmlActivation.SetAttribute(DeactivatedAttributeName, IIf(Activation.Deactivated, ValueTrue, ValueFalse))
@@ -174,13 +174,13 @@ Public Class Installation
             Dim XmlModules As XmlElement _
                 = XmlActivations.OwnerDocument.CreateElement(ModulesNodeName)
 
-            For Each Mod2 As [Module] In Activation.Modules
+            For Each activationModule As [Module] In Activation.Modules
                 Dim XmlModule As XmlElement = XmlActivations.OwnerDocument.CreateElement(ModuleNodeName)
-                XmlModule.SetAttribute(AttributeNameName, Mod2.Name)
-                XmlModule.SetAttribute(ModuleIndexAttributeName, Mod2.Index.ToString)
-                XmlModule.SetAttribute(ModuleTypesAttributeName, Mod2.Types.ToString)
+                XmlModule.SetAttribute(AttributeNameName, activationModule.Name)
+                XmlModule.SetAttribute(ModuleIndexAttributeName, activationModule.Index.ToString)
+                XmlModule.SetAttribute(ModuleTypesAttributeName, activationModule.Types.ToString)
                 ' Price is written with ToString under the current culture.
-                XmlModule.SetAttribute(ModulePriceAttributeName, Mod2.Price.ToString)
+                XmlModule.SetAttribute(ModulePriceAttributeName, activationModule.Price.ToString)
 
                 XmlModules.AppendChild(XmlModule)
             Next

@@ -26,8 +26,8 @@ Friend Module ObjectTypeMapper
     Return CType(index, IActivator.EObjectType)
   End Function
 
-  Public Function GetObjectTypeName(ByVal sz As IActivator.EObjectType) As String
-    Return ObjectTypeHeaders(sz)
+  Public Function GetObjectTypeName(ByVal objectType As IActivator.EObjectType) As String
+    Return ObjectTypeHeaders(objectType)
   End Function
 
 End Module

@@ -247,7 +247,7 @@ Public Class Product
     ''' </summary>
     Public Function ToHexBuffer(ByVal Codec As Contracts.ICodec) As String Implements Contracts.IProduct.ToHexBuffer
         Try
-            Return CType(Codec.Encode(IActivator.EObjectType.otProduct, _ProductData, IActivator.ETransferFormat.tfHex), String)
+            Return Codec.Encode(IActivator.EObjectType.otProduct, _ProductData, IActivator.ETransferFormat.tfHex)
         Catch
             Throw
         End Try
@@ -262,8 +262,8 @@ Public Class Product
             ' Each module adds 2^index, so modules with distinct indices form a bitmask: indices 0
             ' and 2 give 5. Duplicate indices add instead of combining, so two modules at index 1
             ' give 4, the same as one module at index 2.
-            For Each Mod2 As Contracts.IModule In _ProductModules
-                Value += Mod2.Value
+            For Each productModule As Contracts.IModule In _ProductModules
+                Value += productModule.Value
             Next
 
             Return Value

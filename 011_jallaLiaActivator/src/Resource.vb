@@ -1,5 +1,5 @@
 ''' <summary>
-''' The texts of Resources.resx, read through Resources2.
+''' The texts of Resources.resx, read through Resources.
 ''' </summary>
 Friend Module Resource
 

@@ -4,7 +4,7 @@ Imports System.Resources
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
  Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
  Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
-Friend Module Resources2
+Friend Module Resources
 
     Private resourceMan As ResourceManager
 
@@ -12,7 +12,7 @@ Friend Module Resources2
 
     Friend Function GetResourceManager() As ResourceManager
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            resourceMan = New ResourceManager("Resources", GetType(Resources2).Assembly)
+            resourceMan = New ResourceManager("Resources", GetType(Resources).Assembly)
         End If
         Return resourceMan
     End Function

@@ -37,7 +37,7 @@ Public Class Update
 
                 ' The discount is parsed with the current culture. TryParse writes 0 on failure,
                 ' so a non-numeric discount reads as 0.
-                Double.TryParse(Activator.GetAttribute(_Update, xdAttrDiscount).Value, fDiscount)
+                Double.TryParse(Activator.GetAttribute(_Update, AttributeNameDiscount).Value, fDiscount)
                 Return fDiscount
             End If
         End Get

@@ -27,14 +27,14 @@ Friend Module XmlNames
     Public Const AttributeNameKeyType As String = "keyType"
     Public Const AttributeNameSource As String = "source"
     Public Const AttributeNameValue As String = "value"
-    Public Const xdAttrDiscount As String = "discount"
+    Public Const AttributeNameDiscount As String = "discount"
     Public Const UpdateIdentAttribute As String = "ident"
 
     ' What AddActivation writes, named as ActivationData(XmlElement) and Module read it back.
     Public Const AttributeNameActivationCode As String = "activationCode"
     Public Const AttributeNameProductCode As String = "prcode"
     Public Const ActivationTypeAttributeName As String = "activationType"
-    Public Const InfoType As String = "infoType"
+    Public Const InfoTypeAttributeName As String = "infoType"
     Public Const InfoAttributeName As String = "info"
     Public Const DemoAttributeName As String = "isDemo"
     Public Const DeactivatedAttributeName As String = "deactivated"
