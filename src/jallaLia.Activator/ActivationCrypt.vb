@@ -171,13 +171,11 @@ Public NotInheritable Class ActivationCrypt
 
 #Region " Strings "
   Private Function String2Bytes(ByRef s As String) As Byte()
-    Dim bt() As Byte = Text.Encoding.Default.GetBytes(s)
-    Return bt
+    Return Text.Encoding.Default.GetBytes(s)
   End Function
 
   Private Function Bytes2String(ByRef bt() As Byte) As String
-    Dim s As String = Text.Encoding.Default.GetString(bt)
-    Return s
+    Return Text.Encoding.Default.GetString(bt)
   End Function
 #End Region
 

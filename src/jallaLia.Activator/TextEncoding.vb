@@ -9,12 +9,10 @@ Module TextEncoding
     End Function
 
     Public Function DecodeUtf8Base64(s As String) As String
-        Dim decbuff As Byte() = Convert.FromBase64String(s)
-        Return Encoding.UTF8.GetString(decbuff)
+        Return Encoding.UTF8.GetString(Convert.FromBase64String(s))
     End Function
     Public Function DecodeUnicodeBase64(s As String) As String
-        Dim decbuff As Byte() = Convert.FromBase64String(s)
-        Return Encoding.Unicode.GetString(decbuff)
+        Return Encoding.Unicode.GetString(Convert.FromBase64String(s))
     End Function
 
     Function HexToString(ByVal Numbers As String) As String

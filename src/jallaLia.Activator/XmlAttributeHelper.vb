@@ -3,10 +3,8 @@ Imports System.Xml
 Module XmlAttributeHelper
     Public Function GetAttribute(Node As XmlElement, AttributeName As String) As String
         Try
-            Dim attrs As XmlAttributeCollection = Node.Attributes
-            For Each xa As XmlAttribute In attrs
-                Dim attrname As String = xa.Name.ToLower()
-                If attrname = AttributeName.ToLower() Then
+            For Each xa As XmlAttribute In Node.Attributes
+                If xa.Name.ToLower() = AttributeName.ToLower() Then
                     Return xa.Value
                 End If
             Next
@@ -17,10 +15,8 @@ Module XmlAttributeHelper
     End Function
     Public Sub SetAttribute(Node As XmlElement, AttributeName As String, val As String)
         Try
-            Dim attrs As XmlAttributeCollection = Node.Attributes
-            For Each xa As XmlAttribute In attrs
-                Dim attrname As String = xa.Name.ToLower()
-                If attrname = AttributeName.ToLower() Then
+            For Each xa As XmlAttribute In Node.Attributes
+                If xa.Name.ToLower() = AttributeName.ToLower() Then
                     xa.Value = val
                     Return
                 End If
